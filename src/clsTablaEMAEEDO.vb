@@ -3,8 +3,7 @@ Public Class clsTablaEMAEEDO
                                        "pwd=<password>;" & _
                                        "database=rd083bd02;" & _
                                        "language=Español;" & _
-                                       "network=DBMSSOCN;" & _
-                                       "address=db.example,8058;"
+                                       "address=tcp:db.example,8058;"
     Private lcl_Tabla As String = "EMAEEDO"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String

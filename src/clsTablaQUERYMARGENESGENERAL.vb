@@ -5,7 +5,7 @@
 Public Class clsTablaQUERYMARGENESGENERAL
 
 
-    Private lcl_ConnectionString As String = "uid=usr_app;pwd=<password>;database=rd083bd02;language=Español;network=DBMSSOCN;address=db.example,8058;"
+    Private lcl_ConnectionString As String = "uid=usr_app;pwd=<password>;database=rd083bd02;language=Español;address=tcp:db.example,8058;"
     Private lcl_Tabla As String = "QUERY"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String

@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Imports System.Data.SqlClient
 
 Public Class clsTablaQUERYMARGENESSUCURSAL
-    Private lcl_ConnectionString As String = "uid=usr_reporte;pwd=<password>;database=rd083bd02;language=Español;network=DBMSSOCN;address=sql.example,8058;"
+    Private lcl_ConnectionString As String = "uid=usr_reporte;pwd=<password>;database=rd083bd02;language=Español;address=tcp:sql.example,8058;"
     Private lcl_Tabla As String = "QUERY"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String

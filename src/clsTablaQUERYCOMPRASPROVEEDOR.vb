@@ -1,0 +1,115 @@
+Imports System.Data.SqlClient
+
+''' <summary>
+''' Purchase totals per supplier for the Compras report: ENTIDAD, NOMBRE, NETO, IVA and BRUTO.
+''' </summary>
+Public Class clsTablaQUERYCOMPRASPROVEEDOR
+    Private lcl_ConnectionString As String
+    Private lcl_Indice As Integer = -1
+    Private lcl_EOF As Boolean
+
+    Public Datos As New DataTable
+    Public oCon As New SqlConnection
+
+    'Campos de la tabla
+    Private lcl_ENTIDAD As String
+    Private lcl_NOMBRE As String
+    Private lcl_NETO As Double
+    Private lcl_IVA As Double
+    Private lcl_BRUTO As Double
+
+    Public ReadOnly Property EOF() As Boolean
+        Get
+            EOF = lcl_EOF
+        End Get
+    End Property
+
+    Public Sub CargaDatos(ByVal vIndice As Integer)
+        LimpiaDatos()
+        If vIndice < 0 Or vIndice >= Datos.Rows.Count Then
+            Exit Sub
+        End If
+        If Datos.Columns.Contains("ENTIDAD") Then lcl_ENTIDAD = IIf(IsDBNull(Datos.Rows(vIndice).Item("ENTIDAD")), "", Datos.Rows(vIndice).Item("ENTIDAD"))
+        If Datos.Columns.Contains("NOMBRE") Then lcl_NOMBRE = IIf(IsDBNull(Datos.Rows(vIndice).Item("NOMBRE")), "", Datos.Rows(vIndice).Item("NOMBRE"))
+        If Datos.Columns.Contains("NETO") Then lcl_NETO = IIf(IsDBNull(Datos.Rows(vIndice).Item("NETO")), 0, Datos.Rows(vIndice).Item("NETO"))
+        If Datos.Columns.Contains("IVA") Then lcl_IVA = IIf(IsDBNull(Datos.Rows(vIndice).Item("IVA")), 0, Datos.Rows(vIndice).Item("IVA"))
+        If Datos.Columns.Contains("BRUTO") Then lcl_BRUTO = IIf(IsDBNull(Datos.Rows(vIndice).Item("BRUTO")), 0, Datos.Rows(vIndice).Item("BRUTO"))
+    End Sub
+
+    Public Sub MoveNext()
+        If lcl_Indice >= (Datos.Rows.Count - 1) Then
+            lcl_EOF = True
+            Exit Sub
+        End If
+        lcl_EOF = False
+        lcl_Indice += 1
+        CargaDatos(lcl_Indice)
+    End Sub
+
+    Public Sub MoveFirst()
+        lcl_EOF = (Datos.Rows.Count = 0)
+        lcl_Indice = 0
+        CargaDatos(lcl_Indice)
+    End Sub
+
+    Private Sub LimpiaDatos()
+        lcl_ENTIDAD = ""
+        lcl_NOMBRE = ""
+        lcl_NETO = 0
+        lcl_IVA = 0
+        lcl_BRUTO = 0
+    End Sub
+
+    Public ReadOnly Property ENTIDAD() As String
+        Get
+            ENTIDAD = lcl_ENTIDAD
+        End Get
+    End Property
+    Public ReadOnly Property NOMBRE() As String
+        Get
+            NOMBRE = lcl_NOMBRE
+        End Get
+    End Property
+    Public ReadOnly Property NETO() As Double
+        Get
+            NETO = lcl_NETO
+        End Get
+    End Property
+    Public ReadOnly Property IVA() As Double
+        Get
+            IVA = lcl_IVA
+        End Get
+    End Property
+    Public ReadOnly Property BRUTO() As Double
+        Get
+            BRUTO = lcl_BRUTO
+        End Get
+    End Property
+
+    Public Property ConnectionString() As String
+        Get
+            ConnectionString = lcl_ConnectionString
+        End Get
+        Set(ByVal Valor As String)
+            lcl_ConnectionString = Valor
+            oCon.ConnectionString = Valor
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Loads Datos with what the query returns, a SELECT or a batch that starts with DECLARE, and
+    ''' gives the number of rows; on an error the message is shown and 0 is returned.
+    ''' </summary>
+    Public Function EjecutaQry(ByVal StringQry As String) As Integer
+        Dim i As Integer = 0
+        Dim daTemp As New SqlDataAdapter(StringQry, oCon)
+        Datos.Rows.Clear()
+        Try
+            i = daTemp.Fill(Datos)
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
+        daTemp.Dispose()
+        Return i
+    End Function
+End Class
