@@ -1,0 +1,52 @@
+Imports System.IO
+Imports SqlServer
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Helpers: the SQL Server stand-in on the test's own rows, and the window run as a user would.
+''' </summary>
+Module Ayuda
+    ' The tables of the sample data, without its rows.
+    Private ReadOnly Esquema As String = String.Join(vbLf, File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos.sql")).Where(Function(l) l.StartsWith("CREATE TABLE")))
+
+    ''' <summary>Starts a stand-in with the tables and these rows, and points sConexion at it.</summary>
+    Function Servidor(ByVal sFilas As String) As String
+        Dim oServidor As New Servidor(0, Esquema & vbLf & sFilas)
+        sConexion = "Data Source=127.0.0.1," & oServidor.Puerto & ";User ID=prueba;Password=prueba"
+        Return sConexion
+    End Function
+
+    Function Control(Of T As Windows.Forms.Control)(ByVal f As Form, ByVal sNombre As String) As T
+        Return DirectCast(f.Controls(sNombre), T)
+    End Function
+
+    ''' <summary>
+    ''' Opens the window, sets Desde and Hasta, clicks the button and returns what the Excel
+    ''' stand-in printed; a message box on the way is answered with respuesta.
+    ''' </summary>
+    Function Informe(ByVal sBoton As String, ByVal dDesde As Date, ByVal dHasta As Date, Optional ByVal respuesta As DialogResult = DialogResult.None) As String
+        Dim oSalida As New StringWriter
+        Dim oConsola = Console.Out
+        Dim oReloj As New Timer With {.Interval = 200}
+        AddHandler oReloj.Tick, Sub()
+                                    For Each oVentana In Application.OpenForms.Cast(Of Form).Where(Function(v) v.Modal).ToList()
+                                        oVentana.DialogResult = respuesta
+                                    Next
+                                End Sub
+        Using f As New Form1
+            f.Show()
+            Control(Of DateTimePicker)(f, "DTDesde").Value = dDesde
+            Control(Of DateTimePicker)(f, "DTHasta").Value = dHasta
+            Console.SetOut(oSalida)
+            oReloj.Start()
+            Try
+                Control(Of Button)(f, sBoton).PerformClick()
+            Finally
+                oReloj.Stop()
+                Console.SetOut(oConsola)
+            End Try
+        End Using
+        Return oSalida.ToString()
+    End Function
+End Module
