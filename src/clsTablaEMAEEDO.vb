@@ -494,7 +494,7 @@ Public Class clsTablaEMAEEDO
             ' IDMAEEDO is both set and matched in the WHERE, so this update can never change a
             ' record's key.
             .UpdateCommand.Parameters.AddWithValue("@IDMAEEDO", lcl_IDMAEEDO)
-            .UpdateCommand.Parameters.AddWithValue("@FEEMDO", lcl_FEEMDO.ToString("HH:mm"))
+            .UpdateCommand.Parameters.AddWithValue("@FEEMDO", lcl_FEEMDO.Date)
             .UpdateCommand.Parameters.AddWithValue("@ENTREGADO", lcl_ENTREGADO)
             .UpdateCommand.Parameters.AddWithValue("@DESTINO", lcl_DESTINO)
             .UpdateCommand.Parameters.AddWithValue("@CLIENTE", lcl_CLIENTE)

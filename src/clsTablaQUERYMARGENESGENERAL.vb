@@ -91,12 +91,12 @@ Public Class clsTablaQUERYMARGENESGENERAL
     End Property
     Public Sub CargaDatos(ByVal vIndice As Integer)
 
-        ' The fields are cleared first, so an empty table or an index past the end leaves them
+        ' The fields are cleared first, so an empty table or an index outside the rows leaves them
         ' empty, not holding the previous row.
         Call LimpiaDatos()
 
         ' Si no hay datos...
-        If Datos.Rows.Count = 0 Or vIndice >= Datos.Rows.Count Then Exit Sub
+        If Datos.Rows.Count = 0 Or vIndice < 0 Or vIndice >= Datos.Rows.Count Then Exit Sub
 
         ' Each column is checked because EjecutaQry can load any SELECT. Columns that are not
         ' present keep the cleared defaults.

@@ -17,15 +17,30 @@ Module Ayuda
         Return sConexion
     End Function
 
-    Function Control(Of T As Windows.Forms.Control)(ByVal f As Form, ByVal sNombre As String) As T
+    Function Busca(Of T As Control)(ByVal f As Form, ByVal sNombre As String) As T
         Return DirectCast(f.Controls(sNombre), T)
     End Function
 
+    ''' <summary>A workbook as the Excel stand-in printed it.</summary>
+    Class Libro
+        Public Hojas As New List(Of String)
+        ' "Sheet!A1" to the cell's text.
+        Public Celdas As New Dictionary(Of String, String)
+
+        Default Public ReadOnly Property Item(ByVal sHojaCelda As String) As String
+            Get
+                Dim s As String = Nothing
+                Celdas.TryGetValue(sHojaCelda, s)
+                Return s
+            End Get
+        End Property
+    End Class
+
     ''' <summary>
-    ''' Opens the window, sets Desde and Hasta, clicks the button and returns what the Excel
-    ''' stand-in printed; a message box on the way is answered with respuesta.
+    ''' Opens the window, sets Desde and Hasta, clicks the button and reads the workbook that the
+    ''' Excel stand-in printed; a message box on the way is answered with respuesta.
     ''' </summary>
-    Function Informe(ByVal sBoton As String, ByVal dDesde As Date, ByVal dHasta As Date, Optional ByVal respuesta As DialogResult = DialogResult.None) As String
+    Function Informe(ByVal sBoton As String, ByVal dDesde As Date, ByVal dHasta As Date, Optional ByVal respuesta As DialogResult = DialogResult.None) As Libro
         Dim oSalida As New StringWriter
         Dim oConsola = Console.Out
         Dim oReloj As New Timer With {.Interval = 200}
@@ -36,17 +51,25 @@ Module Ayuda
                                 End Sub
         Using f As New Form1
             f.Show()
-            Control(Of DateTimePicker)(f, "DTDesde").Value = dDesde
-            Control(Of DateTimePicker)(f, "DTHasta").Value = dHasta
+            Busca(Of DateTimePicker)(f, "DTDesde").Value = dDesde
+            Busca(Of DateTimePicker)(f, "DTHasta").Value = dHasta
             Console.SetOut(oSalida)
             oReloj.Start()
             Try
-                Control(Of Button)(f, sBoton).PerformClick()
+                Busca(Of Button)(f, sBoton).PerformClick()
             Finally
                 oReloj.Stop()
                 Console.SetOut(oConsola)
             End Try
         End Using
-        Return oSalida.ToString()
+        Dim oLibro As New Libro
+        For Each sLinea In oSalida.ToString().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If sLinea.StartsWith("[") Then
+                oLibro.Hojas.Add(sLinea.Trim("["c, "]"c))
+            Else
+                oLibro.Celdas(oLibro.Hojas.Last() & "!" & sLinea.Split(" "c)(0)) = sLinea.Substring(sLinea.IndexOf(" "c) + 1)
+            End If
+        Next
+        Return oLibro
     End Function
 End Module
