@@ -20,13 +20,8 @@ Public Class Application
         End Get
     End Property
 
-    Private lcl_Visible As Boolean
-    Public Property Visible As Boolean
-        Get
-            Return lcl_Visible
-        End Get
+    Public WriteOnly Property Visible As Boolean
         Set(ByVal value As Boolean)
-            lcl_Visible = value
             If value Then
                 For Each oLibro In Workbooks.Libros
                     oLibro.Escribe(Console.Out)
@@ -118,23 +113,15 @@ Public Class Range
         lcl_Direccion = sDireccion.ToUpperInvariant()
     End Sub
 
-    Public Property Value As Object
-        Get
-            Dim oValor As Object = Nothing
-            lcl_Hoja.Celdas.TryGetValue(lcl_Direccion, oValor)
-            Return oValor
-        End Get
+    Public WriteOnly Property Value As Object
         Set(ByVal value As Object)
             lcl_Hoja.Celdas(lcl_Direccion) = value
         End Set
     End Property
 
-    Public Property FormulaR1C1 As Object
-        Get
-            Return Value
-        End Get
+    Public WriteOnly Property FormulaR1C1 As Object
         Set(ByVal value As Object)
-            Me.Value = value
+            lcl_Hoja.Celdas(lcl_Direccion) = value
         End Set
     End Property
 

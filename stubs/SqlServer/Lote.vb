@@ -86,25 +86,19 @@ Public Class Lote
             If Char.IsWhiteSpace(c) Or c = "{"c Or c = "}"c Then
                 ' {d '2021-08-01'} stands for its string.
                 If c = "{"c Then j = s.IndexOf("'"c, i)
-            ElseIf c = "-"c AndAlso j < s.Length AndAlso s(j) = "-"c Then
-                j = s.IndexOf(vbLf, i) : If j < 0 Then j = s.Length
-            ElseIf c = "'"c Or ((c = "N"c Or c = "n"c) AndAlso j < s.Length AndAlso s(j) = "'"c) Then
-                If c <> "'"c Then i += 1 : j += 1
+            ElseIf c = "'"c Then
                 Do
                     j = s.IndexOf("'"c, j) + 1
                     If j < s.Length AndAlso s(j) = "'"c Then j += 1 Else Exit Do
                 Loop
                 oLista.Add(New Token(TipoToken.Cadena, s.Substring(i, j - i)))
-            ElseIf c = "["c Then
-                j = s.IndexOf("]"c, i) + 1
-                oLista.Add(New Token(TipoToken.Palabra, """" & s.Substring(i + 1, j - i - 2) & """"))
             ElseIf Char.IsDigit(c) Or (c = "."c AndAlso j < s.Length AndAlso Char.IsDigit(s(j))) Then
                 Do While j < s.Length AndAlso (Char.IsDigit(s(j)) Or s(j) = "."c)
                     j += 1
                 Loop
                 oLista.Add(New Token(TipoToken.Numero, s.Substring(i, j - i)))
-            ElseIf Char.IsLetter(c) Or c = "_"c Or c = "@"c Or c = "#"c Then
-                Do While j < s.Length AndAlso (Char.IsLetterOrDigit(s(j)) Or s(j) = "_"c Or s(j) = "@"c Or s(j) = "#"c Or s(j) = "$"c)
+            ElseIf Char.IsLetter(c) Or c = "_"c Or c = "@"c Then
+                Do While j < s.Length AndAlso (Char.IsLetterOrDigit(s(j)) Or s(j) = "_"c Or s(j) = "@"c)
                     j += 1
                 Loop
                 oLista.Add(New Token(If(c = "@"c, TipoToken.Variable, TipoToken.Palabra), s.Substring(i, j - i).ToUpperInvariant()))
@@ -289,7 +283,7 @@ Public Class Lote
             Dim oValores = r.Filas.Select(Function(f) f(c)).Where(Function(v) Not IsDBNull(v)).ToList()
             r.Tipos(c) = "nvarchar"
             If oValores.Count > 0 AndAlso oValores.All(Function(v) TypeOf v Is Long Or TypeOf v Is Integer Or TypeOf v Is Double) Then
-                r.Tipos(c) = If(oValores.Any(Function(v) TypeOf v Is Double), "float", If(oValores.All(Function(v) Math.Abs(CLng(v)) <= Integer.MaxValue), "int", "bigint"))
+                r.Tipos(c) = If(oValores.Any(Function(v) TypeOf v Is Double), "float", "int")
             End If
         Next
         r.Cantidad = r.Filas.Count
@@ -298,11 +292,11 @@ Public Class Lote
 
     Private Shared Function TipoDeclarado(ByVal sDeclarado As String) As String
         Dim s = If(sDeclarado, "").ToUpperInvariant()
-        If s.Contains("INT") Then Return If(s.StartsWith("BIG"), "bigint", "int")
-        If s.StartsWith("FLOAT") Or s.StartsWith("REAL") Or s.StartsWith("DOUBLE") Or s.StartsWith("NUMERIC") Or s.StartsWith("DECIMAL") Or s.StartsWith("MONEY") Then Return "float"
+        If s.StartsWith("INT") Then Return "int"
+        If s.StartsWith("FLOAT") Then Return "float"
         If s.StartsWith("BIT") Then Return "bit"
         If s.StartsWith("DATE") Then Return "datetime"
-        If s.Contains("CHAR") Or s.Contains("TEXT") Then Return "nvarchar"
+        If s.Contains("CHAR") Then Return "nvarchar"
         Return Nothing
     End Function
 

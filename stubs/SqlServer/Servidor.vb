@@ -191,11 +191,11 @@ Public Class Servidor
         If oDatos.Length = 0 Then Return DBNull.Value
         Select Case iTipo
             Case &H26
-                Return If(oDatos.Length = 8, BitConverter.ToInt64(oDatos, 0), CLng(BitConverter.ToInt32(oDatos, 0)))
+                Return BitConverter.ToInt32(oDatos, 0)
             Case &H68
                 Return oDatos(0) <> 0
             Case &H6D
-                Return If(oDatos.Length = 8, BitConverter.ToDouble(oDatos, 0), BitConverter.ToSingle(oDatos, 0))
+                Return BitConverter.ToDouble(oDatos, 0)
             Case &H6F
                 Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(oDatos, 0)).AddMilliseconds(BitConverter.ToUInt32(oDatos, 4) * 10 / 3)
         End Select
@@ -241,7 +241,6 @@ Public Class Servidor
             w.Write(CUShort(1))
             Select Case r.Tipos(k)
                 Case "int" : w.Write({CByte(&H26), CByte(4)})
-                Case "bigint" : w.Write({CByte(&H26), CByte(8)})
                 Case "float" : w.Write({CByte(&H6D), CByte(8)})
                 Case "bit" : w.Write({CByte(&H68), CByte(1)})
                 Case "datetime" : w.Write({CByte(&H6F), CByte(8)})
@@ -262,7 +261,6 @@ Public Class Servidor
                 End If
                 Select Case r.Tipos(k)
                     Case "int" : w.Write(CByte(4)) : w.Write(Convert.ToInt32(v))
-                    Case "bigint" : w.Write(CByte(8)) : w.Write(Convert.ToInt64(v))
                     Case "float" : w.Write(CByte(8)) : w.Write(Convert.ToDouble(v))
                     Case "bit" : w.Write(CByte(1)) : w.Write(CByte(If(Convert.ToBoolean(v), 1, 0)))
                     Case "datetime"
