@@ -36,6 +36,25 @@ Module Ayuda
         End Property
     End Class
 
+    ''' <summary>Runs accion, answering each message box it shows with respuesta; gives their number.</summary>
+    Function Responde(ByVal respuesta As DialogResult, ByVal accion As Action) As Integer
+        Dim iRespuestas = 0
+        Dim oReloj As New Timer With {.Interval = 200}
+        AddHandler oReloj.Tick, Sub()
+                                    For Each oVentana In Application.OpenForms.Cast(Of Form).Where(Function(v) v.Modal).ToList()
+                                        oVentana.DialogResult = respuesta
+                                        iRespuestas += 1
+                                    Next
+                                End Sub
+        oReloj.Start()
+        Try
+            accion()
+        Finally
+            oReloj.Stop()
+        End Try
+        Return iRespuestas
+    End Function
+
     ''' <summary>
     ''' Opens the window, sets Desde and Hasta, clicks the button and reads the workbook that the
     ''' Excel stand-in printed; a message box on the way is answered with respuesta.
@@ -43,22 +62,14 @@ Module Ayuda
     Function Informe(ByVal sBoton As String, ByVal dDesde As Date, ByVal dHasta As Date, Optional ByVal respuesta As DialogResult = DialogResult.None) As Libro
         Dim oSalida As New StringWriter
         Dim oConsola = Console.Out
-        Dim oReloj As New Timer With {.Interval = 200}
-        AddHandler oReloj.Tick, Sub()
-                                    For Each oVentana In Application.OpenForms.Cast(Of Form).Where(Function(v) v.Modal).ToList()
-                                        oVentana.DialogResult = respuesta
-                                    Next
-                                End Sub
         Using f As New Form1
             f.Show()
             Busca(Of DateTimePicker)(f, "DTDesde").Value = dDesde
             Busca(Of DateTimePicker)(f, "DTHasta").Value = dHasta
             Console.SetOut(oSalida)
-            oReloj.Start()
             Try
-                Busca(Of Button)(f, sBoton).PerformClick()
+                Responde(respuesta, AddressOf Busca(Of Button)(f, sBoton).PerformClick)
             Finally
-                oReloj.Stop()
                 Console.SetOut(oConsola)
             End Try
         End Using

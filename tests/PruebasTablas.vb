@@ -123,4 +123,12 @@ Public Class PruebasTablas
         Assert.Equal({"", "0"}, {m.KOPRCT, CStr(m.MARGEN)})
         Assert.Equal(0, m.Count)
     End Sub
+
+    <Fact>
+    Sub UnErrorDeLaBaseSeMuestraYDevuelveCero()
+        Dim t As New clsTablaTABSU With {.ConnectionString = Servidor("")}
+        Dim i = -1
+        Assert.Equal(1, Responde(DialogResult.OK, Sub() i = t.EjecutaQry("SELECT * FROM NOEXISTE")))
+        Assert.Equal(0, i)
+    End Sub
 End Class

@@ -124,19 +124,21 @@ Public Class Servidor
         Dim oAck As New List(Of Byte) From {1, &H74, 0, 0, 4}
         oAck.AddRange(BVarchar("SqlServer"))
         oAck.AddRange({15, 0, 0, 0})
-        w.Write(CByte(&HAD))
-        w.Write(CUShort(oAck.Count))
-        w.Write(oAck.ToArray())
+        Token(w, &HAD, oAck)
         Done(w, 0, 0)
         Return m.ToArray()
     End Function
 
     Private Shared Sub EnvChange(ByVal w As BinaryWriter, ByVal iTipo As Byte, ByVal oNuevo As Byte(), ByVal oViejo As Byte())
-        w.Write(CByte(&HE3))
-        w.Write(CUShort(1 + oNuevo.Length + oViejo.Length))
+        Token(w, &HE3, {iTipo}.Concat(oNuevo).Concat(oViejo))
+    End Sub
+
+    ' A token with a 2-byte length: ENVCHANGE, LOGINACK, ERROR.
+    Private Shared Sub Token(ByVal w As BinaryWriter, ByVal iTipo As Byte, ByVal oDatos As IEnumerable(Of Byte))
+        Dim b = oDatos.ToArray()
         w.Write(iTipo)
-        w.Write(oNuevo)
-        w.Write(oViejo)
+        w.Write(CUShort(b.Length))
+        w.Write(b)
     End Sub
 
     Private Shared Function BVarchar(ByVal s As String) As Byte()
@@ -218,9 +220,7 @@ Public Class Servidor
             oError.AddRange(BitConverter.GetBytes(CUShort(ex.Message.Length)))
             oError.AddRange(Encoding.Unicode.GetBytes(ex.Message))
             oError.AddRange({0, 0, 1, 0, 0, 0})
-            w.Write(CByte(&HAA))
-            w.Write(CUShort(oError.Count))
-            w.Write(oError.ToArray())
+            Token(w, &HAA, oError)
             Done(w, 2, 0)
             Return m.ToArray()
         End Try
