@@ -143,17 +143,12 @@ Public Class Lote
                     If x.Es("(") Then iNivel += 1
                     If x.Es(")") Then iNivel -= 1
                     If x.Es("CASE") Then iCase += 1
-                    If iNivel = 0 AndAlso x.Tipo = TipoToken.Palabra AndAlso Inicios.Contains(x.Texto) Then
-                        If x.Es("END") AndAlso iCase > 0 Then
-                            iCase -= 1
-                        ElseIf x.Es("SELECT") AndAlso (Not bConSelect Or t(i - 1).Es("FOR")) Then
-                            ' The SELECT of INSERT INTO x SELECT or of CURSOR FOR SELECT.
-                            bConSelect = True
-                        Else
-                            Exit Do
-                        End If
-                    ElseIf x.Es("END") AndAlso iCase > 0 Then
+                    If x.Es("END") AndAlso iCase > 0 Then
                         iCase -= 1
+                    ElseIf iNivel = 0 AndAlso x.Tipo = TipoToken.Palabra AndAlso Inicios.Contains(x.Texto) Then
+                        ' The SELECT of INSERT INTO x SELECT or of CURSOR FOR SELECT belongs here.
+                        If Not (x.Es("SELECT") AndAlso (Not bConSelect Or t(i - 1).Es("FOR"))) Then Exit Do
+                        bConSelect = True
                     End If
                     oSentencia.Tokens.Add(x)
                     i += 1
