@@ -169,10 +169,9 @@ Public Class Form1
         ' as the row count.
         iMaxFila = mtQUERYMARGEN.EjecutaQry(sSQL)
         mtQUERYMARGEN.MoveFirst()
-        ' Compute needs at least one row. On an empty result it returns DBNull, and DBNull cannot
-        ' be converted to Double.
-        TotalMargen = mtQUERYMARGEN.Datos.Compute("SUM(MARGEN)", "")
-        TotalVentas = mtQUERYMARGEN.Datos.Compute("SUM(MONTO)", "")
+        ' On an empty result Compute returns DBNull, so both totals are 0 when there are no sales.
+        TotalMargen = If(iMaxFila = 0, 0, mtQUERYMARGEN.Datos.Compute("SUM(MARGEN)", ""))
+        TotalVentas = If(iMaxFila = 0, 0, mtQUERYMARGEN.Datos.Compute("SUM(MONTO)", ""))
 
         ' Int rounds the 20% down.
         iCantidadPareto = Int(iMaxFila * 0.2)
@@ -197,9 +196,9 @@ Public Class Form1
             .Range("A3:K3").Font.Bold = True
 
             ' The loop runs from 0 to iCantidadPareto inclusive, so it writes one row more than
-            ' the 20% count. With 47 products, Int(47 * 0.2) = 9, and rows 4 to 13 receive 10
-            ' products; iFila ends at 14.
-            For i = 0 To iCantidadPareto
+            ' the 20% count, but never past the last product. With 47 products, Int(47 * 0.2) = 9,
+            ' and rows 4 to 13 receive 10 products; iFila ends at 14.
+            For i = 0 To Math.Min(iCantidadPareto, iMaxFila - 1)
 
                 .Range("A" & iFila.ToString).Value = mtQUERYMARGEN.KOPRCT.Trim()
                 .Range("B" & iFila.ToString).Value = mtQUERYMARGEN.NOKOPR.Trim()
@@ -311,10 +310,10 @@ Public Class Form1
 
 
             iCantidadPareto2 = mtMARGENSUCURSAL.EjecutaQry(sSQL)
-            TotalMargen = mtMARGENSUCURSAL.Datos.Compute("SUM(MARGEN)", "")
-            TotalVentas = mtMARGENSUCURSAL.Datos.Compute("SUM(MONTO)", "")
+            TotalMargen = If(iCantidadPareto2 = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MARGEN)", ""))
+            TotalVentas = If(iCantidadPareto2 = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MONTO)", ""))
             ' The same 20% rule as the General sheet applies, and the loop again writes
-            ' iCantidadPareto + 1 rows.
+            ' iCantidadPareto + 1 rows, none for a branch without sales.
             iCantidadPareto = Int(iCantidadPareto2 * 0.2)
 
 
@@ -336,7 +335,7 @@ Public Class Form1
                 .Range("A3:K3").VerticalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBottom
                 .Range("A3:K3").Font.Bold = True
                 mtMARGENSUCURSAL.MoveFirst()
-                For j = 0 To iCantidadPareto
+                For j = 0 To Math.Min(iCantidadPareto, iCantidadPareto2 - 1)
                     .Range("A" & iFila.ToString).Value = mtMARGENSUCURSAL.KOPRCT.Trim()
                     .Range("B" & iFila.ToString).Value = mtMARGENSUCURSAL.NOKOPR.Trim()
                     .Range("C" & iFila.ToString).Value = mtMARGENSUCURSAL.CANTIDAD
@@ -439,7 +438,7 @@ Public Class Form1
                         & "DECLARE @RESULTADO AS TABLE (ENTIDAD NVARCHAR(13),NOMBRE NVARCHAR(50),NETO FLOAT,IVA FLOAT,BRUTO FLOAT) " _
                         & "DECLARE @TIDO NVARCHAR(3),@NUDO NVARCHAR(10),@ENTIDAD NVARCHAR(13),@IDMAEEDO INT " _
                         & "INSERT INTO @TABLA " _
-                        & "SELECT EDO.IDMAEEDO, EDO.TIDO, EDO.NUDO, EDO.ENDO,(CASE WHEN EDO.ENDOFI='' THEN EDO.ENDO ELSE EDO.ENDOFI END) AS ENDOFI,(SELECT TOP 1 NOKOEN FROM MAEEN WHERE KOEN=EDO.ENDOFI) AS PROVEEDOR, EDO.VANEDO, " _
+                        & "SELECT EDO.IDMAEEDO, EDO.TIDO, EDO.NUDO, EDO.ENDO,(CASE WHEN EDO.ENDOFI='' THEN EDO.ENDO ELSE EDO.ENDOFI END) AS ENDOFI,(SELECT TOP 1 NOKOEN FROM MAEEN WHERE KOEN=(CASE WHEN EDO.ENDOFI='' THEN EDO.ENDO ELSE EDO.ENDOFI END)) AS PROVEEDOR, EDO.VANEDO, " _
                         & "EDO.VAIVDO, EDO.VABRDO," _
                         & "(CASE  WHEN EDO.TIMODO='E' THEN EDO.VANEDO*EDO.TAMODO* ( CASE WHEN EDO.TIDO IN ('NCV','NCX','NEV') OR EDO.TIDO='NCC' THEN -1 ELSE 1 END )  " _
                         & "ELSE EDO.VANEDO* ( CASE WHEN EDO.TIDO IN ('NCV','NCX','NEV') OR EDO.TIDO='NCC' THEN -1 ELSE 1 END )  END) AS VALOR " _
@@ -590,7 +589,7 @@ Public Class Form1
                         & "WHILE @@FETCH_STATUS=0 " _
                         & "BEGIN " _
                         & "INSERT INTO @TPRODUCTOS " _
-                        & "SELECT TIDO ,NUDO,KOPRCT ,ENDO, ENDOFI,(SELECT TOP 1 NOKOPR FROM MAEPR WHERE KOPRCT=MAEPR.KOPR),CAPRCO1,(CASE WHEN TIDO='NCC' THEN VANELI*-1 ELSE VANELI END) AS VANELI ,(CASE WHEN TIDO='NCC' THEN VAIVLI*-1 ELSE VAIVLI END) AS VAIVLI," _
+                        & "SELECT TIDO ,NUDO,KOPRCT ,ENDO, @ENTIDAD,(SELECT TOP 1 NOKOPR FROM MAEPR WHERE KOPRCT=MAEPR.KOPR),CAPRCO1,(CASE WHEN TIDO='NCC' THEN VANELI*-1 ELSE VANELI END) AS VANELI ,(CASE WHEN TIDO='NCC' THEN VAIVLI*-1 ELSE VAIVLI END) AS VAIVLI," _
                         & "(CASE WHEN TIDO='NCC' THEN VABRLI*-1 ELSE VABRLI END) AS VABRLI " _
                         & "FROM MAEDDO WHERE IDMAEEDO=@IDMAEEDO " _
                         & "FETCH SCURSOR INTO @IDMAEEDO,@TIDO,@NUDO,@ENTIDAD " _
@@ -609,6 +608,7 @@ Public Class Form1
                 mtCOMPRAS.MoveFirst()
 
                 Dim sNombre As String
+                Dim oNombres As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {oSheet.Name}
                 Dim scom() As DataRow
                 Dim i As Integer
 
@@ -616,8 +616,8 @@ Public Class Form1
 
                     sNombre = mtCOMPRAS.NOMBRE.Trim()
                     ' Excel sheet names are limited to 31 characters and may not contain / \ * ? [
-                    ' ], so names are cut and those characters become spaces. Names must also be
-                    ' unique within the workbook.
+                    ' ] :, so names are cut and those characters become spaces. Names must also be
+                    ' unique within the workbook: a name already taken gets " (2)", " (3)" and so on.
                     If sNombre.Length > 31 Then
                         sNombre = sNombre.Substring(0, 31)
                     End If
@@ -628,6 +628,12 @@ Public Class Form1
                     sNombre = sNombre.Replace("?", " ")
                     sNombre = sNombre.Replace("[", " ")
                     sNombre = sNombre.Replace("]", " ")
+                    sNombre = sNombre.Replace(":", " ")
+                    Dim sBase As String = sNombre, iCopia As Integer = 1
+                    Do While Not oNombres.Add(sNombre)
+                        iCopia += 1
+                        sNombre = Microsoft.VisualBasic.Left(sBase, 31 - Len(" (" & iCopia & ")")) & " (" & iCopia & ")"
+                    Loop
 
                     ' Quotes in the supplier code are doubled for the DataTable filter expression,
                     ' and the rows come sorted by NETO descending.
@@ -653,7 +659,7 @@ Public Class Form1
                         For i = 0 To scom.Count - 1
 
                             .Range("A" & iFila.ToString).Value = scom(i)("KOPR")
-                            .Range("B" & iFila.ToString).Value = Trim(scom(i)("NOMBRE"))
+                            .Range("B" & iFila.ToString).Value = Trim(scom(i)("NOMBRE").ToString())
                             .Range("C" & iFila.ToString).Value = scom(i)("CANTIDAD")
                             .Range("D" & iFila.ToString).Value = scom(i)("NETO")
                             .Range("E" & iFila.ToString).Value = scom(i)("IVA")

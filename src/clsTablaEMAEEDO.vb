@@ -1,9 +1,6 @@
 Public Class clsTablaEMAEEDO
-    Private lcl_ConnectionString As String = "uid=usr_reportes;" & _
-                                       "pwd=<password>;" & _
-                                       "database=rd083bd02;" & _
-                                       "language=Español;" & _
-                                       "address=tcp:db.example,8058;"
+    ' The account and the server come from the setting, not from the code.
+    Private lcl_ConnectionString As String = sConexion
     Private lcl_Tabla As String = "EMAEEDO"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String
@@ -56,7 +53,6 @@ Public Class clsTablaEMAEEDO
         lcl_Nuevo = False
         LimpiaDatos()
         CargaDatos(lcl_Indice)
-        Datos.Clear()
     End Sub
 
     Public ReadOnly Property Count() As Integer
@@ -80,10 +76,9 @@ Public Class clsTablaEMAEEDO
             Return lcl_Indice
         End Get
         Set(ByVal Value As Integer)
-            ' Only values above lcl_CantidadRegistros are rejected. A value equal to the count, or
-            ' below zero, is still stored, and CargaDatos then finds no row and leaves every field
-            ' cleared.
-            If Value > lcl_CantidadRegistros Then
+            ' Values above lcl_CantidadRegistros, below zero or past the last loaded row are
+            ' rejected.
+            If Value > lcl_CantidadRegistros Or Value < 0 Or Value >= Datos.Rows.Count Then
                 Exit Property
             End If
             lcl_Indice = Value
@@ -282,9 +277,9 @@ Public Class clsTablaEMAEEDO
         End Get
         Set(ByVal value As String)
             lcl_ProveedorDeDatos = value
-            ' The string is rebuilt from the data source alone. Every other key in the previous
-            ' string is dropped, and the provider is only stored.
-            Dim Contruye As New Data.SqlClient.SqlConnectionStringBuilder()
+            ' Only the data source of the string is set again; the provider is only stored, as
+            ' SqlClient has no such key.
+            Dim Contruye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
             Contruye.DataSource = lcl_DireccionDatos
             lcl_ConnectionString = Contruye.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
@@ -296,10 +291,9 @@ Public Class clsTablaEMAEEDO
         End Get
         Set(ByVal value As String)
             lcl_DireccionDatos = value
-            ' The string is rebuilt from data source and provider alone, dropping every other key.
-            Dim Contruye As New Data.OleDb.OleDbConnectionStringBuilder()
+            ' Only the data source of the string changes; every other key stays.
+            Dim Contruye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
             Contruye.DataSource = lcl_DireccionDatos
-            Contruye.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = Contruye.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -320,7 +314,7 @@ Public Class clsTablaEMAEEDO
 
         ' Only the first match is loaded into the fields, and the return value is the number of
         ' matches. lcl_Indice is not moved, so Move methods continue from the old position.
-        DR = Datos.Select("IDMAEEDO = '" & sValorClave & "'")
+        DR = Datos.Select("IDMAEEDO = '" & Replace(sValorClave, "'", "''") & "'")
         Resultado = DR.Count
         If Resultado > 0 Then
             CargaDatos(Datos.Rows.IndexOf(DR(0)))
@@ -332,7 +326,7 @@ Public Class clsTablaEMAEEDO
         Dim DR() As DataRow
         Dim Resultado As Integer
 
-        DR = Datos.Select("[" & sCampo & "] = '" & sValorClave & "'")
+        DR = Datos.Select("[" & sCampo & "] = '" & Replace(sValorClave, "'", "''") & "'")
         Resultado = DR.Count
         If Resultado > 0 Then
             CargaDatos(Datos.Rows.IndexOf(DR(0)))
@@ -447,10 +441,10 @@ Public Class clsTablaEMAEEDO
             Me.RecargaDatosTabla()
             MoveFirst()
 
-        Else
+        ElseIf Resultado > 0 Then
 
-            ' With rows already loaded, the row is appended locally without querying the server
-            ' again. lcl_Nuevo is reset only on this path.
+            ' With rows already loaded, the row the server took is appended locally without
+            ' querying the server again. lcl_Nuevo is reset only on this path.
             Dim newRow As DataRow = Datos.NewRow()
 
             newRow.BeginEdit()
@@ -511,9 +505,10 @@ Public Class clsTablaEMAEEDO
         Adaptador.Dispose()
         oCon.Close()
 
-        ' The current IDMAEEDO must already exist in Datos. With no match, DR(0) throws.
+        ' The cached row with the current IDMAEEDO changes only when the server saved it.
         Dim DR() As DataRow
         DR = Datos.Select("IDMAEEDO = '" & lcl_IDMAEEDO & "'")
+        If Resultado = 0 Or DR.Length = 0 Then Return Resultado
         DR(0).BeginEdit()
         DR(0)("IDMAEEDO") = lcl_IDMAEEDO
         DR(0)("FEEMDO") = lcl_FEEMDO
@@ -550,9 +545,10 @@ Public Class clsTablaEMAEEDO
 
         Dim DR() As DataRow
         ' lcl_Indice is left as it was, so it may now point at the next row or past the end.
-        ' Reload the fields with a Move method.
+        ' Reload the fields with a Move method. The cached row goes only when the server deleted
+        ' it.
         DR = Datos.Select("IDMAEEDO = '" & lcl_IDMAEEDO & "'")
-        Datos.Rows.Remove(DR(0))
+        If Resultado > 0 And DR.Length > 0 Then Datos.Rows.Remove(DR(0))
 
         Adaptador.Dispose()
         oCon.Close()
@@ -579,6 +575,7 @@ Public Class clsTablaEMAEEDO
         Dim adapter As New System.Data.SqlClient.SqlDataAdapter("", oCon)
         Dim Parametro As System.Data.SqlClient.SqlParameter
 
+        ' Every kind of statement runs through SelectCommand, which holds the parameters.
         For Each Parametro In lcl_Parametros
             adapter.SelectCommand.Parameters.Add(Parametro)
         Next
@@ -600,27 +597,24 @@ Public Class clsTablaEMAEEDO
                     MsgBox(ex.Message)
                 End Try
             Case "insert"
-                adapter.InsertCommand = New System.Data.SqlClient.SqlCommand( _
-                    StringQry _
-                    , oCon)
+                adapter.SelectCommand.CommandText = StringQry
+                adapter.InsertCommand = adapter.SelectCommand
                 Try
                     Resultado = adapter.InsertCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
             Case "update"
-                adapter.UpdateCommand = New System.Data.SqlClient.SqlCommand( _
-                    StringQry _
-                    , oCon)
+                adapter.SelectCommand.CommandText = StringQry
+                adapter.UpdateCommand = adapter.SelectCommand
                 Try
                     Resultado = adapter.UpdateCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
             Case "delete"
-                adapter.DeleteCommand = New System.Data.SqlClient.SqlCommand( _
-                    StringQry _
-                    , oCon)
+                adapter.SelectCommand.CommandText = StringQry
+                adapter.DeleteCommand = adapter.SelectCommand
                 Try
                     Resultado = adapter.DeleteCommand.ExecuteNonQuery
                 Catch ex As Exception
@@ -628,6 +622,8 @@ Public Class clsTablaEMAEEDO
                 End Try
         End Select
 
+        ' The parameters are let go, so that the next call can add them again.
+        adapter.SelectCommand.Parameters.Clear()
         adapter.Dispose()
         oCon.Close()
 

@@ -5,7 +5,8 @@
 Public Class clsTablaQUERYMARGENESGENERAL
 
 
-    Private lcl_ConnectionString As String = "uid=usr_app;pwd=<password>;database=rd083bd02;language=Español;address=tcp:db.example,8058;"
+    ' The account and the server come from the setting, not from the code.
+    Private lcl_ConnectionString As String = sConexion
     Private lcl_Tabla As String = "QUERY"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String
@@ -56,11 +57,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
     Public Sub Cancelar()
         lcl_Nuevo = False
         LimpiaDatos()
-        ' The current row is reloaded, and then the cache is emptied. After this Count is 0, but
-        ' Indice and CantidadRegistros keep their old values.
+        ' The current row is reloaded; the cache keeps its rows.
         CargaDatos(lcl_Indice)
-        ' Esto acaba por completo con los datos de la tabla de cache
-        Datos.Clear()
     End Sub
     Public ReadOnly Property Count As Integer
         Get
@@ -82,9 +80,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
             Indice = lcl_Indice
         End Get
         Set(value As Integer)
-            ' A value equal to CantidadRegistros passes this check. CargaDatos then finds no row
-            ' and leaves the fields empty.
-            If value > lcl_CantidadRegistros Then Exit Property
+            ' Values above CantidadRegistros, below zero or past the last cached row are refused.
+            If value > lcl_CantidadRegistros Or value < 0 Or value >= Datos.Rows.Count Then Exit Property
             lcl_Indice = value
             CargaDatos(value)
         End Set
@@ -331,9 +328,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
         End Get
         Set(value As String)
             lcl_ProveedorDeDatos = value
-            ' The new string carries only the data source. The database, credentials and other
-            ' settings are replaced, and the value itself is stored but not put into the string.
-            Dim uno As New SqlClient.SqlConnectionStringBuilder
+            ' Only the data source of the string is set again. The value itself is stored but not
+            ' put into the string, as SqlClient has no provider key.
+            Dim uno As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
             uno.DataSource = lcl_DireccionDatos
             lcl_ConnectionString = uno.ConnectionString
             ' Guarda la cadena de conexion para el objeto.
@@ -347,11 +344,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
         End Get
         Set(value As String)
             lcl_DireccionDatos = value
-            ' This rebuilds the string from DataSource and Provider alone, replacing every other
-            ' setting.
-            Dim uno As New OleDb.OleDbConnectionStringBuilder
+            ' Only the data source of the string changes; every other setting stays.
+            Dim uno As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
             uno.DataSource = lcl_DireccionDatos
-            uno.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = uno.ConnectionString
             ' Guarda la cadena de conexion para el objeto.
             oCon.ConnectionString = lcl_ConnectionString
@@ -369,7 +364,7 @@ Public Class clsTablaQUERYMARGENESGENERAL
     Public Function Buscar(ByVal sValorClave As String) As Integer
         ' Loads the first match into the fields and returns how many rows matched. Indice is not
         ' moved, so a later MoveNext continues from the earlier position.
-        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & sValorClave & "'")
+        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & Replace(sValorClave, "'", "''") & "'")
         Buscar = rows.Count
         If Buscar > 0 Then
             CargaDatos(Datos.Rows.IndexOf(rows(0)))
@@ -378,7 +373,7 @@ Public Class clsTablaQUERYMARGENESGENERAL
     Public Function Buscar(ByVal sValorClave As String, ByVal sCampo As String) As Integer
         ' The column name is bracketed so that names with spaces or reserved words work in the
         ' filter.
-        Dim rows() As DataRow = Datos.Select("[" & sCampo & "] = '" & sValorClave & "'")
+        Dim rows() As DataRow = Datos.Select("[" & sCampo & "] = '" & Replace(sValorClave, "'", "''") & "'")
         Buscar = rows.Count
         If Buscar > 0 Then
             CargaDatos(Datos.Rows.IndexOf(rows(0)))
@@ -423,8 +418,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
 
         oCon.Open()
         Dim oCmd As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
-        ' Actualiza el QUERY
-        oCmd.UpdateCommand = New SqlClient.SqlCommand("UPDATE QUERY SET QUERY.KOPRCT = @KOPRCT, QUERY.NOKOPR = @NOKOPR, QUERY.CANTIDAD = @CANTIDAD, QUERY.MONTO = @MONTO, QUERY.COSTO = @COSTO, QUERY.MARGEN = @MARGEN, QUERY.PORCEN = @PORCEN, QUERY.FMPR = @FMPR, QUERY.PFPR = @PFPR, QUERY.HFPR = @HFPR, QUERY.MARCA = @MARCA WHERE QUERY.KOPRCT = @KOPRCT", oCon)
+        ' Actualiza el QUERY, or adds the row after NuevoRegistro
+        oCmd.UpdateCommand = New SqlClient.SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", "UPDATE QUERY SET QUERY.KOPRCT = @KOPRCT, QUERY.NOKOPR = @NOKOPR, QUERY.CANTIDAD = @CANTIDAD, QUERY.MONTO = @MONTO, QUERY.COSTO = @COSTO, QUERY.MARGEN = @MARGEN, QUERY.PORCEN = @PORCEN, QUERY.FMPR = @FMPR, QUERY.PFPR = @PFPR, QUERY.HFPR = @HFPR, QUERY.MARCA = @MARCA WHERE QUERY.KOPRCT = @KOPRCT"), oCon)
         oCmd.UpdateCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
         oCmd.UpdateCommand.Parameters.AddWithValue("@NOKOPR", If(lcl_NOKOPR, ""))
         oCmd.UpdateCommand.Parameters.AddWithValue("@CANTIDAD", lcl_CANTIDAD)
@@ -437,8 +432,7 @@ Public Class clsTablaQUERYMARGENESGENERAL
         oCmd.UpdateCommand.Parameters.AddWithValue("@HFPR", If(lcl_HFPR, ""))
         oCmd.UpdateCommand.Parameters.AddWithValue("@MARCA", If(lcl_MARCA, ""))
         Dim iResultado As Integer
-        ' On a database error the message is shown and 0 is returned. The cached row below is
-        ' updated whatever iResultado is.
+        ' On a database error the message is shown and 0 is returned.
         Try
             iResultado = oCmd.UpdateCommand.ExecuteNonQuery
         Catch ex As Exception
@@ -448,9 +442,15 @@ Public Class clsTablaQUERYMARGENESGENERAL
         oCmd.Dispose()
         oCon.Close()
 
-        ' This needs a cached row with the current KOPRCT. AcceptChanges leaves the row marked
-        ' unchanged, so it is not seen as a pending edit.
-        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
+        ' The cached row with the current KOPRCT, or a new one after an insert, changes only when
+        ' the server saved it. AcceptChanges leaves the row marked unchanged, so it is not seen as
+        ' a pending edit.
+        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
+        If lcl_Nuevo And iResultado > 0 Then
+            rows = {Datos.Rows.Add()}
+            lcl_Nuevo = False
+        End If
+        If iResultado = 0 Or rows.Length = 0 Then Return iResultado
         rows(0).BeginEdit()
         rows(0).Item("KOPRCT") = lcl_KOPRCT
         rows(0).Item("NOKOPR") = lcl_NOKOPR
@@ -484,10 +484,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
             iResultado = 0
         End Try
 
-        ' The cached row is removed whatever the DELETE returned, and one with the current KOPRCT
-        ' must exist.
-        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
-        Datos.Rows.Remove(rows(0))
+        ' The cached row with the current KOPRCT is removed only when the server deleted it.
+        Dim rows() As DataRow = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
+        If iResultado > 0 And rows.Length > 0 Then Datos.Rows.Remove(rows(0))
         oCmd.Dispose()
 
         oCon.Close()
@@ -510,9 +509,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
         oCon.Open()
         Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
         Dim oParametro As SqlClient.SqlParameter
-        ' The parameters go only into SelectCommand. The insert, update and delete commands below
-        ' are new SqlCommands without them. A SqlParameter can belong to just one collection, so
-        ' each call needs fresh parameter objects.
+        ' The parameters go into SelectCommand, and every kind of statement runs through it. They
+        ' are let go at the end, so that the next call can add them again.
         For Each oParametro In lcl_Parametros
             oCmd.SelectCommand.Parameters.Add(oParametro)
         Next
@@ -533,7 +531,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
                 End Try
 
             Case "insert"
-                oCmd.InsertCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oCmd.SelectCommand.CommandText = StringQry
+                oCmd.InsertCommand = oCmd.SelectCommand
                 Try
                     iResultado = oCmd.InsertCommand.ExecuteNonQuery
                 Catch ex As Exception
@@ -541,7 +540,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
                 End Try
 
             Case "update"
-                oCmd.UpdateCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oCmd.SelectCommand.CommandText = StringQry
+                oCmd.UpdateCommand = oCmd.SelectCommand
                 Try
                     iResultado = oCmd.UpdateCommand.ExecuteNonQuery
                 Catch ex As Exception
@@ -549,7 +549,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
                 End Try
 
             Case "delete"
-                oCmd.DeleteCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oCmd.SelectCommand.CommandText = StringQry
+                oCmd.DeleteCommand = oCmd.SelectCommand
                 Try
                     iResultado = oCmd.DeleteCommand.ExecuteNonQuery
                 Catch ex As Exception
@@ -568,6 +569,7 @@ Public Class clsTablaQUERYMARGENESGENERAL
 
         End Select
 
+        oCmd.SelectCommand.Parameters.Clear()
         oCmd.Dispose()
         oCon.Close()
 

@@ -3,7 +3,8 @@ Imports System.Data.OleDb
 Imports System.Data.SqlClient
 
 Public Class clsTablaQUERYMARGENESSUCURSAL
-    Private lcl_ConnectionString As String = "uid=usr_reporte;pwd=<password>;database=rd083bd02;language=Español;address=tcp:sql.example,8058;"
+    ' The account and the server come from the setting, not from the code.
+    Private lcl_ConnectionString As String = sConexion
     Private lcl_Tabla As String = "QUERY"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String
@@ -61,7 +62,7 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
     Public Sub NuevoRegistro()
         'Parece que se ha iniciado un nuevo registro
         lcl_Nuevo = True
-        ' No method of this class reads lcl_Nuevo, and Guardar always issues an UPDATE.
+        ' With lcl_Nuevo set, Guardar issues an INSERT instead of an UPDATE.
         LimpiaDatos()
     End Sub
 
@@ -69,11 +70,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         'Esta funcion cancela la adicion de un nuevo registro
         lcl_Nuevo = False
         LimpiaDatos()
-        ' CargaDatos runs before Datos.Clear so the properties still hold the current row. After
-        ' the clear the table has no rows, so Count is 0 and moves find no row until the table is
-        ' reloaded.
+        ' CargaDatos loads the current row back into the properties; the table keeps its rows.
         CargaDatos(lcl_Indice)
-        Datos.Clear()
 
 
     End Sub
@@ -108,10 +106,9 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         Set(ByVal Valor As Integer)
             'Esta funcion establece el indice actual, proveniente de una clausula WHERE
             'y actualiza las propiedades con los datos del item requerido
-            If Valor > lcl_CantidadRegistros Then Exit Property
-            ' Only values above CantidadRegistros are refused, and that count is a snapshot.
-            ' CargaDatos blanks the fields for any index outside the table; with 10 rows, Indice =
-            ' 10 is stored and leaves every field blank.
+            If Valor > lcl_CantidadRegistros Or Valor < 0 Or Valor >= Datos.Rows.Count Then Exit Property
+            ' Values above CantidadRegistros, which is a snapshot, are refused, and so are those
+            ' outside the rows of the table: with 10 rows, Indice = 10 or -1 changes nothing.
             lcl_Indice = Valor
             CargaDatos(Valor)
         End Set
@@ -345,7 +342,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         Set(ByVal Valor As String)
             lcl_ProveedorDeDatos = Valor
             'Asigna en forma directa al objeto oCon
-            Dim CadenaConexion As New SqlConnectionStringBuilder
+            ' Only the data source of the string is set again; SqlClient has no provider key.
+            Dim CadenaConexion As New SqlConnectionStringBuilder(lcl_ConnectionString)
             CadenaConexion.DataSource = lcl_DireccionDatos
             lcl_ConnectionString = CadenaConexion.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
@@ -358,11 +356,9 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         End Get
         Set(ByVal Valor As String)
             lcl_DireccionDatos = Valor
-            ' Builds an OLE DB style string with Provider and Data Source and hands it to the
-            ' SqlConnection.
-            Dim CadenaConexion As New OleDbConnectionStringBuilder
+            ' Only the data source of the string changes; every other key stays.
+            Dim CadenaConexion As New SqlConnectionStringBuilder(lcl_ConnectionString)
             CadenaConexion.DataSource = lcl_DireccionDatos
-            CadenaConexion.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = CadenaConexion.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -388,7 +384,7 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         Dim cantidad As Integer
         Dim consulta As String
 
-        consulta = "KOPRCT = '" & sValorClave & "'"
+        consulta = "KOPRCT = '" & Replace(sValorClave, "'", "''") & "'"
 
         resultados = Datos.Select(consulta)
         cantidad = resultados.Count
@@ -408,7 +404,7 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
         ' The column name is bracketed so names with spaces or reserved words still parse in the
         ' filter expression.
-        consulta = "[" & sCampo & "] = '" & sValorClave & "'"
+        consulta = "[" & sCampo & "] = '" & Replace(sValorClave, "'", "''") & "'"
         resultados = Datos.Select(consulta)
         cantidad = resultados.Count
         If cantidad > 0 Then
@@ -496,8 +492,10 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         Dim daTemp As New SqlDataAdapter("", oCon)
         ' @KOPRCT is used both in the SET and in the WHERE, so the row updated is the one whose
         ' code equals the current KOPRCT. Changing KOPRCT before saving targets the row with the
-        ' new code.
-        daTemp.UpdateCommand = New SqlCommand("UPDATE QUERY SET " & _
+        ' new code. After NuevoRegistro the row is inserted instead.
+        daTemp.UpdateCommand = New SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) " & _
+                                          "VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", _
+                                          "UPDATE QUERY SET " & _
                                           "QUERY.KOPRCT = @KOPRCT, " & _
                                           "QUERY.NOKOPR = @NOKOPR, " & _
                                           "QUERY.CANTIDAD = @CANTIDAD, " & _
@@ -509,7 +507,7 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
                                           "QUERY.PFPR = @PFPR, " & _
                                           "QUERY.HFPR = @HFPR, " & _
                                           "QUERY.MARCA = @MARCA " & _
-                                          "WHERE QUERY.KOPRCT = @KOPRCT" _
+                                          "WHERE QUERY.KOPRCT = @KOPRCT") _
                                           , _
                                           oCon)
         ' AddWithValue takes the SQL type from the .NET type: String is sent as NVarChar, Double
@@ -538,7 +536,13 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
         'Actualiza la tablatemporal a partir de la cual hizo la consulta
         'el registro que en la tabla existe, en el recordset
-        resultados = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
+        ' Only when the server saved it; a row just inserted is added to the table.
+        resultados = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
+        If lcl_Nuevo And Cant > 0 Then
+            resultados = {Datos.Rows.Add()}
+            lcl_Nuevo = False
+        End If
+        If Cant = 0 Or resultados.Length = 0 Then Return Cant
         resultados(0).BeginEdit()
         resultados(0)("KOPRCT") = lcl_KOPRCT
         resultados(0)("NOKOPR") = lcl_NOKOPR
@@ -583,9 +587,9 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
             cantAfectada = 0
         End Try
 
-        'Saca de la Temporal
-        resultados = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
-        Datos.Rows.Remove(resultados(0))
+        'Saca de la Temporal, only when the server deleted it
+        resultados = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
+        If cantAfectada > 0 And resultados.Length > 0 Then Datos.Rows.Remove(resultados(0))
 
         daTemp.Dispose()
         oCon.Close()
@@ -611,10 +615,9 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         oCon.Open()
         daTemp = New SqlDataAdapter("", oCon)
 
-        ' Parameters are added only to SelectCommand, so they reach the SELECT and Case Else
-        ' branches; the INSERT, UPDATE and DELETE commands are built without them. A SqlParameter
-        ' can belong to one parameter collection at a time, so each call needs parameter objects
-        ' not attached to another command.
+        ' Parameters are added to SelectCommand, and every branch runs its statement through it.
+        ' A SqlParameter can belong to one parameter collection at a time, so they are let go at
+        ' the end and the next call can add them again.
         For Each par In lcl_Parametros
             daTemp.SelectCommand.Parameters.Add(par)
         Next
@@ -641,7 +644,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
             Case "insert"
                 'Realiza inserción
-                daTemp.InsertCommand = New SqlCommand(StringQry, oCon)
+                daTemp.SelectCommand.CommandText = StringQry
+                daTemp.InsertCommand = daTemp.SelectCommand
 
                 'Arroja los resultados
                 Try
@@ -652,7 +656,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
             Case "update"
                 'Realiza actualización
-                daTemp.UpdateCommand = New SqlCommand(StringQry, oCon)
+                daTemp.SelectCommand.CommandText = StringQry
+                daTemp.UpdateCommand = daTemp.SelectCommand
 
                 'Arroja los resultados
                 Try
@@ -664,7 +669,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
             Case "delete"
                 'Realiza eliminación
-                daTemp.DeleteCommand = New SqlCommand(StringQry, oCon)
+                daTemp.SelectCommand.CommandText = StringQry
+                daTemp.DeleteCommand = daTemp.SelectCommand
 
                 'Arroja los resultados
                 Try
@@ -685,6 +691,7 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
 
         End Select
 
+        daTemp.SelectCommand.Parameters.Clear()
         daTemp.Dispose()
         oCon.Close()
 

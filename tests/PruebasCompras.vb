@@ -51,4 +51,20 @@ Public Class PruebasCompras
         Assert.Equal({"P1", "6", "600", "114", "714"}, "ACDEF".Select(Function(c) x("NORTE LTDA!" & c & "5")))
         Assert.Equal({"P2", Nothing}, {"A5", "A6"}.Select(Function(c) x("ANDES SUR NORTE ESTE  OESTE  Y !" & c)))
     End Sub
+
+    <Fact>
+    Sub ComprasUsaElCodigoDeRespaldoYNombraCadaHojaUnaVez()
+        Servidor("INSERT INTO MAEEN (KOEN, SUEN, NOKOEN) VALUES ('76001', '', 'COMERCIALIZADORA DE ALIMENTOS DEL NORTE'), ('76002', '', 'COMERCIALIZADORA DE ALIMENTOS DEL SUR'), ('76003', '', 'FERRETERIA: EL CLAVO');" &
+                 "INSERT INTO MAEPR (KOPR, NOKOPR) VALUES ('P1', 'ACEITE');" &
+                 Documentos & "(1, '01', 'FCC', '76001', '', '2021-08-04', 'N', 1, 3000, 'C'), (2, '01', 'FCC', '76002', '76002', '2021-08-05', 'N', 1, 2000, 'C'), (3, '01', 'FCC', '76003', '76003', '2021-08-06', 'N', 1, 1000, 'C');" &
+                 Lineas & "(1, 'FCC', 'P1', '76001', '', 3, 3000, 570, 3570), (2, 'FCC', 'P9', '76002', '76002', 2, 2000, 380, 2380), (3, 'FCC', 'P1', '76003', '76003', 1, 1000, 190, 1190);")
+
+        Dim x = Informe("BtnCompras", #8/1/2021#, #8/31/2021#, DialogResult.Yes)
+
+        ' 76001's document and line have no ENDOFI, and P9 has no row in MAEPR.
+        Assert.Equal({"Compra Proveedores", "COMERCIALIZADORA DE ALIMENTOS D", "COMERCIALIZADORA DE ALIMENT (2)", "FERRETERIA  EL CLAVO"}, x.Hojas)
+        Assert.Equal({"76001", "3000"}, {"A5", "C5"}.Select(Function(c) x("Compra Proveedores!" & c)))
+        Assert.Equal({"P1", "3000"}, {"A5", "D5"}.Select(Function(c) x("COMERCIALIZADORA DE ALIMENTOS D!" & c)))
+        Assert.Equal({"P9", ""}, {"A5", "B5"}.Select(Function(c) x("COMERCIALIZADORA DE ALIMENT (2)!" & c)))
+    End Sub
 End Class

@@ -116,12 +116,93 @@ Public Class PruebasTablas
     End Sub
 
     <Fact>
-    Sub CancelarAntesDeMoverseLimpiaLosCampos()
-        Dim m As New clsTablaQUERYMARGENESGENERAL With {.ConnectionString = Servidor(Margenes)}
-        m.EjecutaQry("SELECT * FROM QUERY")
-        m.Cancelar()
-        Assert.Equal({"", "0"}, {m.KOPRCT, CStr(m.MARGEN)})
-        Assert.Equal(0, m.Count)
+    Sub CancelarVuelveAlRegistroActualYConservaLasFilas()
+        Dim t As New clsTablaEMAEEDO With {.ConnectionString = Servidor(Pedidos & Margenes)}
+        t.RecargaDatosTabla()
+        t.MoveLast()
+        t.NuevoRegistro()
+        t.Cancelar()
+        Assert.Equal({3, 3}, {t.IDMAEEDO, t.Count})
+        ' Before any move the index is -1, so no row is loaded.
+        For Each m In New Object() {New clsTablaQUERYMARGENESGENERAL, New clsTablaQUERYMARGENESSUCURSAL}
+            m.ConnectionString = sConexion
+            m.EjecutaQry("SELECT * FROM QUERY")
+            m.Cancelar()
+            Assert.Equal({"", "0", "3"}, {m.KOPRCT, CStr(m.MARGEN), CStr(m.Count)})
+        Next
+    End Sub
+
+    <Fact>
+    Sub LosParametrosSirvenEnCadaConsultaYEscritura()
+        Servidor(Pedidos)
+        ' Each class takes the connection string of the setting by itself.
+        For Each c In New Object() {New clsTablaEMAEEDO, New clsTablaQUERYMARGENESGENERAL, New clsTablaQUERYMARGENESSUCURSAL}
+            c.Parametros.Add(New SqlParameter("@ID", 2))
+            Assert.Equal(0, Responde(DialogResult.OK,
+                Sub()
+                    Assert.Equal(1, c.EjecutaQry("INSERT INTO EMAEEDO (IDMAEEDO, CLIENTE) VALUES (@ID, 'OTRO')"))
+                    Assert.Equal(2, c.EjecutaQry("SELECT * FROM EMAEEDO WHERE IDMAEEDO = @ID"))
+                    Assert.Equal(2, c.EjecutaQry("UPDATE EMAEEDO SET ENTREGADO = 1 WHERE IDMAEEDO = @ID"))
+                    Assert.Equal(1, c.EjecutaQry("DELETE FROM EMAEEDO WHERE IDMAEEDO = @ID AND CLIENTE = 'OTRO'"))
+                End Sub))
+        Next
+    End Sub
+
+    <Fact>
+    Sub OtroServidorOProveedorConservanElRestoDeLaCadena()
+        Dim sOtro = New SqlConnectionStringBuilder(Servidor("INSERT INTO EMAEEDO (IDMAEEDO) VALUES (5);")).DataSource
+        Servidor(Pedidos)
+        For Each c In New Object() {New clsTablaEMAEEDO, New clsTablaQUERYMARGENESGENERAL, New clsTablaQUERYMARGENESSUCURSAL}
+            c.ConnectionString = sConexion
+            c.ProveedorDeDatos = "SQLOLEDB"
+            Assert.Equal(3, c.EjecutaQry("SELECT * FROM EMAEEDO"))
+            c.DireccionDatos = sOtro
+            Assert.Equal(1, c.EjecutaQry("SELECT * FROM EMAEEDO"))
+            Assert.Equal("prueba", New SqlConnectionStringBuilder(c.ConnectionString).UserID)
+        Next
+    End Sub
+
+    <Fact>
+    Sub UnaEscrituraQueElServidorRechazaNoCambiaLaCache()
+        Dim t As New clsTablaEMAEEDO With {.ConnectionString = Servidor(Pedidos &
+            "CREATE UNIQUE INDEX UNICO ON EMAEEDO (IDMAEEDO);" &
+            "CREATE TRIGGER NO_CAMBIA BEFORE UPDATE ON EMAEEDO BEGIN SELECT RAISE(ABORT, 'CHECK constraint'); END;" &
+            "CREATE TRIGGER NO_BORRA BEFORE DELETE ON EMAEEDO BEGIN SELECT RAISE(ABORT, 'REFERENCE constraint'); END;")}
+        t.RecargaDatosTabla()
+        Assert.Equal(3, Responde(DialogResult.OK,
+            Sub()
+                t.NuevoRegistro()
+                t.IDMAEEDO = 1
+                t.FEEMDO = #8/20/2021#
+                t.CLIENTE = "OTRO"
+                Assert.Equal(0, t.Agregar())
+                Assert.Equal(0, t.Guardar())
+                Assert.Equal(0, t.Eliminar())
+            End Sub))
+        Assert.Equal(3, t.Count)
+        t.Buscar("1")
+        Assert.Equal("UNO", t.CLIENTE)
+    End Sub
+
+    <Fact>
+    Sub LasClasesDeMargenInsertanLoNuevoYSoloTocanLaCacheQueTienen()
+        For Each m In New Object() {New clsTablaQUERYMARGENESGENERAL, New clsTablaQUERYMARGENESSUCURSAL}
+            m.ConnectionString = Servidor(Margenes)
+            m.EjecutaQry("SELECT * FROM QUERY WHERE KOPRCT <> 'P2'")
+            m.NuevoRegistro()
+            m.KOPRCT = "P'4"
+            m.NOKOPR = "D'ONOFRIO"
+            Assert.Equal(1, m.Guardar())
+            Assert.Equal(3, m.Count)
+            Assert.Equal(1, m.Buscar("P'4"))
+            Assert.Equal(1, m.Buscar("D'ONOFRIO", "NOKOPR"))
+            Assert.Equal(1, m.Eliminar())
+            ' P2 is on the server but not in the cache.
+            m.KOPRCT = "P2"
+            Assert.Equal(1, m.Guardar())
+            Assert.Equal(1, m.Eliminar())
+            Assert.Equal(2, m.EjecutaQry("SELECT * FROM QUERY"))
+        Next
     End Sub
 
     <Fact>

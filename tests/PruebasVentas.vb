@@ -35,4 +35,18 @@ Public Class PruebasVentas
         Assert.Null(x("General!A7"))
         Assert.Equal({"8", "1550", "800", "750"}, {"C6", "D6", "E6", "F6"}.Select(Function(c) x("General!" & c)))
     End Sub
+
+    <Fact>
+    Sub VentasSinVentasDejaLasHojasSinFilas()
+        Servidor("INSERT INTO TABSU VALUES ('01', 'CASA MATRIZ'), ('02', 'SUCURSAL CENTRO');" &
+                 Productos & "('A', 'ACEITE', 'FPN', '', '', '', '');" &
+                 Lineas & "('FCV', '2021-08-03', '01', '01', 'A', 10, 100, 3000);")
+
+        ' Branch 02 sells nothing in August, and no one sells in July.
+        Dim x = Informe("BtnGenerar", #8/1/2021#, #8/31/2021#)
+        Assert.Equal({"TOTAL VENTA:  0", Nothing}, {"B1", "A4"}.Select(Function(c) x("Sucursal centro!" & c)))
+        x = Informe("BtnGenerar", #7/1/2021#, #7/31/2021#)
+        Assert.Equal({"General", "Casa matriz", "Sucursal centro"}, x.Hojas)
+        Assert.Equal({"TOTAL VENTA:  0", Nothing}, {"B1", "A4"}.Select(Function(c) x("General!" & c)))
+    End Sub
 End Class

@@ -44,7 +44,7 @@ Public Class Workbook
     Public ReadOnly Property Worksheets As New Sheets
 
     Public Sub New()
-        Worksheets.Hojas.Add(New Worksheet With {.Name = "Hoja1"})
+        Worksheets.Hojas.Add(New Worksheet With {.Name = "Hoja1", .Hojas = Worksheets})
     End Sub
 
     Friend Sub Escribe(ByVal oSalida As IO.TextWriter)
@@ -78,13 +78,29 @@ Public Class Sheets
 
     ' The new sheet goes right after After.
     Public Function Add(ByVal Before As Object, ByVal After As Object, ByVal Count As Object, ByVal Type As Object) As Worksheet
-        Add = New Worksheet With {.Name = "Hoja" & (Hojas.Count + 1)}
+        Add = New Worksheet With {.Name = "Hoja" & (Hojas.Count + 1), .Hojas = Me}
         Hojas.Insert(Hojas.IndexOf(TryCast(After, Worksheet)) + 1, Add)
     End Function
 End Class
 
 Public Class Worksheet
+    Friend Hojas As Sheets
+    Private lcl_Name As String
+
+    ' Excel refuses a name that is empty, longer than 31 characters, holds one of : \ / ? * [ ],
+    ' or is another sheet's of the same workbook, whatever the case.
     Public Property Name As String
+        Get
+            Return lcl_Name
+        End Get
+        Set(ByVal value As String)
+            If value = "" OrElse value.Length > 31 OrElse value.IndexOfAny(":\/?*[]".ToCharArray()) >= 0 OrElse
+                (Hojas IsNot Nothing AndAlso Hojas.Hojas.Any(Function(h) h IsNot Me AndAlso String.Equals(h.Name, value, StringComparison.OrdinalIgnoreCase))) Then
+                Throw New System.Runtime.InteropServices.COMException("The sheet name '" & value & "' is not valid or is taken.")
+            End If
+            lcl_Name = value
+        End Set
+    End Property
     ' Address ("D1") to value or formula.
     Public ReadOnly Celdas As New Dictionary(Of String, Object)
 

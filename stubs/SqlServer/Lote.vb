@@ -313,6 +313,8 @@ Public Class Lote
                     s = FetchStatus.ToString()
                 ElseIf Tablas.ContainsKey(s) Then
                     s = Tablas(s)
+                ElseIf Not Variables.ContainsKey(s) Then
+                    Throw New InvalidOperationException("Must declare the scalar variable """ & s & """.")
                 ElseIf Not oCmd.Parameters.Contains(s) Then
                     oCmd.Parameters.Add(New SqliteParameter(s, ValorSqlite(Variables(s))))
                 End If
