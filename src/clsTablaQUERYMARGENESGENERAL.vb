@@ -418,7 +418,8 @@ Public Class clsTablaQUERYMARGENESGENERAL
 
         oCon.Open()
         Dim oCmd As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
-        ' Actualiza el QUERY, or adds the row after NuevoRegistro
+        ' Actualiza el QUERY
+        ' After NuevoRegistro the row is inserted instead.
         oCmd.UpdateCommand = New SqlClient.SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", "UPDATE QUERY SET QUERY.KOPRCT = @KOPRCT, QUERY.NOKOPR = @NOKOPR, QUERY.CANTIDAD = @CANTIDAD, QUERY.MONTO = @MONTO, QUERY.COSTO = @COSTO, QUERY.MARGEN = @MARGEN, QUERY.PORCEN = @PORCEN, QUERY.FMPR = @FMPR, QUERY.PFPR = @PFPR, QUERY.HFPR = @HFPR, QUERY.MARCA = @MARCA WHERE QUERY.KOPRCT = @KOPRCT"), oCon)
         oCmd.UpdateCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
         oCmd.UpdateCommand.Parameters.AddWithValue("@NOKOPR", If(lcl_NOKOPR, ""))

@@ -492,7 +492,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
         Dim daTemp As New SqlDataAdapter("", oCon)
         ' @KOPRCT is used both in the SET and in the WHERE, so the row updated is the one whose
         ' code equals the current KOPRCT. Changing KOPRCT before saving targets the row with the
-        ' new code. After NuevoRegistro the row is inserted instead.
+        ' new code.
+        ' After NuevoRegistro the row is inserted instead.
         daTemp.UpdateCommand = New SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) " & _
                                           "VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", _
                                           "UPDATE QUERY SET " & _
@@ -587,7 +588,8 @@ Public Class clsTablaQUERYMARGENESSUCURSAL
             cantAfectada = 0
         End Try
 
-        'Saca de la Temporal, only when the server deleted it
+        'Saca de la Temporal
+        ' Only when the server deleted it.
         resultados = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
         If cantAfectada > 0 And resultados.Length > 0 Then Datos.Rows.Remove(resultados(0))
 
