@@ -1,15 +1,11 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Purchase totals per supplier for the Compras report: ENTIDAD, NOMBRE, NETO, IVA and BRUTO.
 ''' </summary>
 Public Class clsTablaQUERYCOMPRASPROVEEDOR
-    Private lcl_ConnectionString As String
+    Inherits clsTablaConsulta
+
     Private lcl_Indice As Integer = -1
     Private lcl_EOF As Boolean
-
-    Public Datos As New DataTable
-    Public oCon As New SqlConnection
 
     'Campos de la tabla
     Private lcl_ENTIDAD As String
@@ -85,31 +81,4 @@ Public Class clsTablaQUERYCOMPRASPROVEEDOR
             BRUTO = lcl_BRUTO
         End Get
     End Property
-
-    Public Property ConnectionString() As String
-        Get
-            ConnectionString = lcl_ConnectionString
-        End Get
-        Set(ByVal Valor As String)
-            lcl_ConnectionString = Valor
-            oCon.ConnectionString = Valor
-        End Set
-    End Property
-
-    ''' <summary>
-    ''' Loads Datos with what the query returns, a SELECT or a batch that starts with DECLARE, and
-    ''' gives the number of rows; on an error the message is shown and 0 is returned.
-    ''' </summary>
-    Public Function EjecutaQry(ByVal StringQry As String) As Integer
-        Dim i As Integer = 0
-        Dim daTemp As New SqlDataAdapter(StringQry, oCon)
-        Datos.Rows.Clear()
-        Try
-            i = daTemp.Fill(Datos)
-        Catch ex As Exception
-            MsgBox(ex.Message)
-        End Try
-        daTemp.Dispose()
-        Return i
-    End Function
 End Class

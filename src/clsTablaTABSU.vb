@@ -1,15 +1,11 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Branches (TABSU) for the Ventas report: one sheet per branch.
 ''' </summary>
 Public Class clsTablaTABSU
-    Private lcl_ConnectionString As String
+    Inherits clsTablaConsulta
+
     Private lcl_Indice As Integer = -1
     Private lcl_EOF As Boolean
-
-    Public Datos As New DataTable
-    Public oCon As New SqlConnection
 
     'Campos de la tabla
     Private lcl_KOSU As String
@@ -61,31 +57,4 @@ Public Class clsTablaTABSU
             NOKOSU = lcl_NOKOSU
         End Get
     End Property
-
-    Public Property ConnectionString() As String
-        Get
-            ConnectionString = lcl_ConnectionString
-        End Get
-        Set(ByVal Valor As String)
-            lcl_ConnectionString = Valor
-            oCon.ConnectionString = Valor
-        End Set
-    End Property
-
-    ''' <summary>
-    ''' Loads Datos with what the query returns, a SELECT or a batch that starts with DECLARE, and
-    ''' gives the number of rows; on an error the message is shown and 0 is returned.
-    ''' </summary>
-    Public Function EjecutaQry(ByVal StringQry As String) As Integer
-        Dim i As Integer = 0
-        Dim daTemp As New SqlDataAdapter(StringQry, oCon)
-        Datos.Rows.Clear()
-        Try
-            i = daTemp.Fill(Datos)
-        Catch ex As Exception
-            MsgBox(ex.Message)
-        End Try
-        daTemp.Dispose()
-        Return i
-    End Function
 End Class
