@@ -279,9 +279,9 @@ Public Class clsTablaEMAEEDO
             lcl_ProveedorDeDatos = value
             ' Only the data source of the string is set again; the provider is only stored, as
             ' SqlClient has no such key.
-            Dim Contruye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
-            Contruye.DataSource = lcl_DireccionDatos
-            lcl_ConnectionString = Contruye.ConnectionString
+            Dim Construye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
+            Construye.DataSource = lcl_DireccionDatos
+            lcl_ConnectionString = Construye.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
     End Property
@@ -292,9 +292,9 @@ Public Class clsTablaEMAEEDO
         Set(ByVal value As String)
             lcl_DireccionDatos = value
             ' Only the data source of the string changes; every other key stays.
-            Dim Contruye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
-            Contruye.DataSource = lcl_DireccionDatos
-            lcl_ConnectionString = Contruye.ConnectionString
+            Dim Construye As New Data.SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
+            Construye.DataSource = lcl_DireccionDatos
+            lcl_ConnectionString = Construye.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
     End Property

@@ -310,9 +310,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
             lcl_ConnectionString = value
             ' The OleDb builder is used only to read Provider and DataSource from the value. The
             ' SqlConnection receives the value unchanged.
-            Dim uno As New OleDb.OleDbConnectionStringBuilder(value)
-            lcl_ProveedorDeDatos = uno.Provider
-            lcl_DireccionDatos = uno.DataSource
+            Dim CadenaConexion As New OleDb.OleDbConnectionStringBuilder(value)
+            lcl_ProveedorDeDatos = CadenaConexion.Provider
+            lcl_DireccionDatos = CadenaConexion.DataSource
             oCon.ConnectionString = value
         End Set
     End Property
@@ -330,9 +330,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
             lcl_ProveedorDeDatos = value
             ' Only the data source of the string is set again. The value itself is stored but not
             ' put into the string, as SqlClient has no provider key.
-            Dim uno As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
-            uno.DataSource = lcl_DireccionDatos
-            lcl_ConnectionString = uno.ConnectionString
+            Dim CadenaConexion As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
+            CadenaConexion.DataSource = lcl_DireccionDatos
+            lcl_ConnectionString = CadenaConexion.ConnectionString
             ' Guarda la cadena de conexion para el objeto.
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -345,9 +345,9 @@ Public Class clsTablaQUERYMARGENESGENERAL
         Set(value As String)
             lcl_DireccionDatos = value
             ' Only the data source of the string changes; every other setting stays.
-            Dim uno As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
-            uno.DataSource = lcl_DireccionDatos
-            lcl_ConnectionString = uno.ConnectionString
+            Dim CadenaConexion As New SqlClient.SqlConnectionStringBuilder(lcl_ConnectionString)
+            CadenaConexion.DataSource = lcl_DireccionDatos
+            lcl_ConnectionString = CadenaConexion.ConnectionString
             ' Guarda la cadena de conexion para el objeto.
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -581,14 +581,14 @@ Public Class clsTablaQUERYMARGENESGENERAL
     Public Sub New()
 
         ' Obtenemos la cadena de conexion principal para el objeto.
-        Dim uno As New OleDb.OleDbConnectionStringBuilder
-        uno.DataSource = lcl_DireccionDatos
-        uno.Provider = lcl_ProveedorDeDatos
+        Dim CadenaConexion As New OleDb.OleDbConnectionStringBuilder
+        CadenaConexion.DataSource = lcl_DireccionDatos
+        CadenaConexion.Provider = lcl_ProveedorDeDatos
 
         ' Field initializers run before New, so with the string declared above this branch is not
         ' taken and the builder's string is left unused.
         If lcl_ConnectionString = "" Then
-            lcl_ConnectionString = uno.ConnectionString
+            lcl_ConnectionString = CadenaConexion.ConnectionString
         End If
         ' Guarda la cadena de conexion para el objeto.
         oCon.ConnectionString = lcl_ConnectionString
