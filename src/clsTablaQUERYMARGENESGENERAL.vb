@@ -417,30 +417,30 @@ Public Class clsTablaQUERYMARGENESGENERAL
     Public Function Guardar() As Integer
 
         oCon.Open()
-        Dim oCmd As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
+        Dim oAdaptador As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
         ' Actualiza el QUERY
         ' After NuevoRegistro the row is inserted instead.
-        oCmd.UpdateCommand = New SqlClient.SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", "UPDATE QUERY SET QUERY.KOPRCT = @KOPRCT, QUERY.NOKOPR = @NOKOPR, QUERY.CANTIDAD = @CANTIDAD, QUERY.MONTO = @MONTO, QUERY.COSTO = @COSTO, QUERY.MARGEN = @MARGEN, QUERY.PORCEN = @PORCEN, QUERY.FMPR = @FMPR, QUERY.PFPR = @PFPR, QUERY.HFPR = @HFPR, QUERY.MARCA = @MARCA WHERE QUERY.KOPRCT = @KOPRCT"), oCon)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
-        oCmd.UpdateCommand.Parameters.AddWithValue("@NOKOPR", If(lcl_NOKOPR, ""))
-        oCmd.UpdateCommand.Parameters.AddWithValue("@CANTIDAD", lcl_CANTIDAD)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@MONTO", lcl_MONTO)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@COSTO", lcl_COSTO)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@MARGEN", lcl_MARGEN)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@PORCEN", lcl_PORCEN)
-        oCmd.UpdateCommand.Parameters.AddWithValue("@FMPR", If(lcl_FMPR, ""))
-        oCmd.UpdateCommand.Parameters.AddWithValue("@PFPR", If(lcl_PFPR, ""))
-        oCmd.UpdateCommand.Parameters.AddWithValue("@HFPR", If(lcl_HFPR, ""))
-        oCmd.UpdateCommand.Parameters.AddWithValue("@MARCA", If(lcl_MARCA, ""))
+        oAdaptador.UpdateCommand = New SqlClient.SqlCommand(If(lcl_Nuevo, "INSERT INTO QUERY (KOPRCT, NOKOPR, CANTIDAD, MONTO, COSTO, MARGEN, PORCEN, FMPR, PFPR, HFPR, MARCA) VALUES (@KOPRCT, @NOKOPR, @CANTIDAD, @MONTO, @COSTO, @MARGEN, @PORCEN, @FMPR, @PFPR, @HFPR, @MARCA)", "UPDATE QUERY SET QUERY.KOPRCT = @KOPRCT, QUERY.NOKOPR = @NOKOPR, QUERY.CANTIDAD = @CANTIDAD, QUERY.MONTO = @MONTO, QUERY.COSTO = @COSTO, QUERY.MARGEN = @MARGEN, QUERY.PORCEN = @PORCEN, QUERY.FMPR = @FMPR, QUERY.PFPR = @PFPR, QUERY.HFPR = @HFPR, QUERY.MARCA = @MARCA WHERE QUERY.KOPRCT = @KOPRCT"), oCon)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@NOKOPR", If(lcl_NOKOPR, ""))
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@CANTIDAD", lcl_CANTIDAD)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@MONTO", lcl_MONTO)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@COSTO", lcl_COSTO)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@MARGEN", lcl_MARGEN)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@PORCEN", lcl_PORCEN)
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@FMPR", If(lcl_FMPR, ""))
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@PFPR", If(lcl_PFPR, ""))
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@HFPR", If(lcl_HFPR, ""))
+        oAdaptador.UpdateCommand.Parameters.AddWithValue("@MARCA", If(lcl_MARCA, ""))
         Dim iResultado As Integer
         ' On a database error the message is shown and 0 is returned.
         Try
-            iResultado = oCmd.UpdateCommand.ExecuteNonQuery
+            iResultado = oAdaptador.UpdateCommand.ExecuteNonQuery
         Catch ex As Exception
             MsgBox(ex.Message)
             iResultado = 0
         End Try
-        oCmd.Dispose()
+        oAdaptador.Dispose()
         oCon.Close()
 
         ' The cached row with the current KOPRCT, or a new one after an insert, changes only when
@@ -474,12 +474,12 @@ Public Class clsTablaQUERYMARGENESGENERAL
 
         oCon.Open()
 
-        Dim oCmd As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
-        oCmd.DeleteCommand = New SqlClient.SqlCommand("DELETE FROM QUERY WHERE KOPRCT = @KOPRCT", oCon)
-        oCmd.DeleteCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
+        Dim oAdaptador As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("", oCon)
+        oAdaptador.DeleteCommand = New SqlClient.SqlCommand("DELETE FROM QUERY WHERE KOPRCT = @KOPRCT", oCon)
+        oAdaptador.DeleteCommand.Parameters.AddWithValue("@KOPRCT", If(lcl_KOPRCT, ""))
         Dim iResultado As Integer
         Try
-            iResultado = oCmd.DeleteCommand.ExecuteNonQuery
+            iResultado = oAdaptador.DeleteCommand.ExecuteNonQuery
         Catch ex As Exception
             MsgBox(ex.Message)
             iResultado = 0
@@ -488,7 +488,7 @@ Public Class clsTablaQUERYMARGENESGENERAL
         ' The cached row with the current KOPRCT is removed only when the server deleted it.
         Dim rows() As DataRow = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
         If iResultado > 0 And rows.Length > 0 Then Datos.Rows.Remove(rows(0))
-        oCmd.Dispose()
+        oAdaptador.Dispose()
 
         oCon.Close()
 
@@ -508,70 +508,70 @@ Public Class clsTablaQUERYMARGENESGENERAL
         End If
 
         oCon.Open()
-        Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
+        Dim oAdaptador As New SqlClient.SqlDataAdapter("", oCon)
         Dim oParametro As SqlClient.SqlParameter
         ' The parameters go into SelectCommand, and every kind of statement runs through it. They
         ' are let go at the end, so that the next call can add them again.
         For Each oParametro In lcl_Parametros
-            oCmd.SelectCommand.Parameters.Add(oParametro)
+            oAdaptador.SelectCommand.Parameters.Add(oParametro)
         Next
         ' The statement type is chosen by its first six characters, lowercased. Leading spaces,
         ' WITH or EXEC all fall to Case Else, which runs through Fill with a 180-second timeout
         ' instead of the default.
         Select Case LCase(Left(StringQry, 6))
             Case "select"
-                oCmd.SelectCommand.CommandText = StringQry
+                oAdaptador.SelectCommand.CommandText = StringQry
                 ' Only the rows are cleared and the columns are kept, so Fill merges a new schema
                 ' into the old one. Indice and CantidadRegistros are not updated; call
                 ' CuentaRegistros and MoveFirst afterwards.
                 Datos.Rows.Clear()
                 Try
-                    iResultado = oCmd.Fill(Datos)
+                    iResultado = oAdaptador.Fill(Datos)
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "insert"
-                oCmd.SelectCommand.CommandText = StringQry
-                oCmd.InsertCommand = oCmd.SelectCommand
+                oAdaptador.SelectCommand.CommandText = StringQry
+                oAdaptador.InsertCommand = oAdaptador.SelectCommand
                 Try
-                    iResultado = oCmd.InsertCommand.ExecuteNonQuery
+                    iResultado = oAdaptador.InsertCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "update"
-                oCmd.SelectCommand.CommandText = StringQry
-                oCmd.UpdateCommand = oCmd.SelectCommand
+                oAdaptador.SelectCommand.CommandText = StringQry
+                oAdaptador.UpdateCommand = oAdaptador.SelectCommand
                 Try
-                    iResultado = oCmd.UpdateCommand.ExecuteNonQuery
+                    iResultado = oAdaptador.UpdateCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "delete"
-                oCmd.SelectCommand.CommandText = StringQry
-                oCmd.DeleteCommand = oCmd.SelectCommand
+                oAdaptador.SelectCommand.CommandText = StringQry
+                oAdaptador.DeleteCommand = oAdaptador.SelectCommand
                 Try
-                    iResultado = oCmd.DeleteCommand.ExecuteNonQuery
+                    iResultado = oAdaptador.DeleteCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case Else
-                oCmd.SelectCommand.CommandText = StringQry
-                oCmd.SelectCommand.CommandTimeout = 180
+                oAdaptador.SelectCommand.CommandText = StringQry
+                oAdaptador.SelectCommand.CommandTimeout = 180
                 Datos.Rows.Clear()
                 Try
-                    iResultado = oCmd.Fill(Datos)
+                    iResultado = oAdaptador.Fill(Datos)
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
         End Select
 
-        oCmd.SelectCommand.Parameters.Clear()
-        oCmd.Dispose()
+        oAdaptador.SelectCommand.Parameters.Clear()
+        oAdaptador.Dispose()
         oCon.Close()
 
         EjecutaQry = iResultado
@@ -609,12 +609,12 @@ Public Class clsTablaQUERYMARGENESGENERAL
         ' PPPRPMIFRS 60, plus an NCV line with qty 2 and VANELI 200, gives CANTIDAD 8, MONTO 800,
         ' COSTO 480 and MARGEN 320. PORCEN always comes back 0, and MARCA is a single space when
         ' no brand is found.
-        Dim oCmd As New SqlClient.SqlDataAdapter("DECLARE @FINI AS DATE={d '2021-08-01'} DECLARE @FFIN AS DATE={d '2021-08-31'} SELECT DISTINCT M.KOPRCT, M.NOKOPR, (SELECT SUM(CASE WHEN TIDO='NCV' THEN CAPRCO1*-1 ELSE CAPRCO1 END) FROM MAEDDO WHERE MAEDDO.KOPRCT=M.KOPRCT AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS CANTIDAD,(SELECT SUM(CASE WHEN TIDO='NCV' THEN VANELI*-1 ELSE VANELI END) FROM MAEDDO WHERE MAEDDO.KOPRCT=M.KOPRCT AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS MONTO,(SELECT SUM(CASE WHEN TIDO='NCV' THEN (PPPRPMIFRS*CAPRCO1)*-1 ELSE (PPPRPMIFRS*CAPRCO1) END ) FROM MAEDDO WHERE (MAEDDO.KOPRCT=M.KOPRCT) AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS COSTO,(SELECT SUM(CASE WHEN TIDO='NCV' THEN (VANELI-(PPPRPMIFRS*CAPRCO1))*-1 ELSE VANELI-(PPPRPMIFRS*CAPRCO1) END ) FROM MAEDDO WHERE (MAEDDO.KOPRCT=M.KOPRCT) AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS MARGEN,0 AS PORCEN,MAEPR.FMPR, MAEPR.PFPR, MAEPR.HFPR,MARCA = COALESCE((SELECT TABMR.NOKOMR FROM TABMR WHERE TABMR.KOMR=(SELECT MRPR FROM MAEPR WHERE MAEPR.KOPR=M.KOPRCT)),' ')   FROM MAEDDO AS M, MAEPR WHERE (M.TIDO IN('BLV','FCV','NCV')) AND M.BOSULIDO!='VC' AND (M.FEEMLI BETWEEN @FINI AND @FFIN) AND (M.KOPRCT=MAEPR.KOPR) ", oCon)
+        Dim oAdaptador As New SqlClient.SqlDataAdapter("DECLARE @FINI AS DATE={d '2021-08-01'} DECLARE @FFIN AS DATE={d '2021-08-31'} SELECT DISTINCT M.KOPRCT, M.NOKOPR, (SELECT SUM(CASE WHEN TIDO='NCV' THEN CAPRCO1*-1 ELSE CAPRCO1 END) FROM MAEDDO WHERE MAEDDO.KOPRCT=M.KOPRCT AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS CANTIDAD,(SELECT SUM(CASE WHEN TIDO='NCV' THEN VANELI*-1 ELSE VANELI END) FROM MAEDDO WHERE MAEDDO.KOPRCT=M.KOPRCT AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS MONTO,(SELECT SUM(CASE WHEN TIDO='NCV' THEN (PPPRPMIFRS*CAPRCO1)*-1 ELSE (PPPRPMIFRS*CAPRCO1) END ) FROM MAEDDO WHERE (MAEDDO.KOPRCT=M.KOPRCT) AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS COSTO,(SELECT SUM(CASE WHEN TIDO='NCV' THEN (VANELI-(PPPRPMIFRS*CAPRCO1))*-1 ELSE VANELI-(PPPRPMIFRS*CAPRCO1) END ) FROM MAEDDO WHERE (MAEDDO.KOPRCT=M.KOPRCT) AND (MAEDDO.FEEMLI BETWEEN @FINI AND @FFIN) AND (MAEDDO.TIDO IN('BLV','FCV','NCV'))) AS MARGEN,0 AS PORCEN,MAEPR.FMPR, MAEPR.PFPR, MAEPR.HFPR,MARCA = COALESCE((SELECT TABMR.NOKOMR FROM TABMR WHERE TABMR.KOMR=(SELECT MRPR FROM MAEPR WHERE MAEPR.KOPR=M.KOPRCT)),' ')   FROM MAEDDO AS M, MAEPR WHERE (M.TIDO IN('BLV','FCV','NCV')) AND M.BOSULIDO!='VC' AND (M.FEEMLI BETWEEN @FINI AND @FFIN) AND (M.KOPRCT=MAEPR.KOPR) ", oCon)
         Datos.Clear()
         ' CantidadRegistros is set only here and in CuentaRegistros, and the Indice setter checks
         ' against it.
-        lcl_CantidadRegistros = oCmd.Fill(Datos)
-        oCmd.Dispose()
+        lcl_CantidadRegistros = oAdaptador.Fill(Datos)
+        oAdaptador.Dispose()
         oCon.Close()
 
         If Datos.Rows.Count > 0 Then
