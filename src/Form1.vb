@@ -103,7 +103,7 @@ Public Class Form1
 
         Dim oApp As Microsoft.Office.Interop.Excel.Application
         Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet
-        Dim oBooks As Microsoft.Office.Interop.Excel.Workbook
+        Dim oBook As Microsoft.Office.Interop.Excel.Workbook
         Dim iFila As Integer = 4
         Dim iFilaInicio As Integer = 1
 
@@ -125,7 +125,7 @@ Public Class Form1
         dFechaHasta = Me.DTHasta.Value
 
         Dim iMaxFila As Integer, iCantidadPareto As Integer
-        Dim iCantidadPareto2 As Integer, TotalMargen As Double, TotalVentas As Double, i As Integer, j As Integer
+        Dim iMaxFilaSucursal As Integer, TotalMargen As Double, TotalVentas As Double, i As Integer, j As Integer
 
         ' Dates are written as ODBC escape literals with a zero-padded month and day, so the SQL
         ' text does not depend on the regional date format; the pickers' time of day is dropped.
@@ -161,8 +161,8 @@ Public Class Form1
             & "ORDER BY RESULTADO.MARGEN DESC,RESULTADO.KOPRCT"
 
 
-        oBooks = oApp.Workbooks.Add
-        oSheet = oBooks.Worksheets(1)
+        oBook = oApp.Workbooks.Add
+        oSheet = oBook.Worksheets(1)
         oSheet.Name = "General"
         ' The query returns one row per product code, sorted by MARGEN descending with KOPRCT
         ' breaking ties, so the first rows are the ones the loop takes. The return value is used
@@ -273,7 +273,7 @@ Public Class Form1
             iFila = 4
 
             ' Adding after the current sheet keeps the branch sheets in query order after General.
-            oSheet = oBooks.Worksheets.Add(System.Reflection.Missing.Value, oSheet, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
+            oSheet = oBook.Worksheets.Add(System.Reflection.Missing.Value, oSheet, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
             oSheet.Name = PrimeraMayuscula(mtTABSU.NOKOSU.Trim())
 
 
@@ -309,12 +309,12 @@ Public Class Form1
                 & "ORDER BY MARGEN DESC"
 
 
-            iCantidadPareto2 = mtMARGENSUCURSAL.EjecutaQry(sSQL)
-            TotalMargen = If(iCantidadPareto2 = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MARGEN)", ""))
-            TotalVentas = If(iCantidadPareto2 = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MONTO)", ""))
+            iMaxFilaSucursal = mtMARGENSUCURSAL.EjecutaQry(sSQL)
+            TotalMargen = If(iMaxFilaSucursal = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MARGEN)", ""))
+            TotalVentas = If(iMaxFilaSucursal = 0, 0, mtMARGENSUCURSAL.Datos.Compute("SUM(MONTO)", ""))
             ' The same 20% rule as the General sheet applies, and the loop again writes
             ' iCantidadPareto + 1 rows, none for a branch without sales.
-            iCantidadPareto = Int(iCantidadPareto2 * 0.2)
+            iCantidadPareto = Int(iMaxFilaSucursal * 0.2)
 
 
             With oSheet
@@ -335,7 +335,7 @@ Public Class Form1
                 .Range("A3:K3").VerticalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBottom
                 .Range("A3:K3").Font.Bold = True
                 mtMARGENSUCURSAL.MoveFirst()
-                For j = 0 To Math.Min(iCantidadPareto, iCantidadPareto2 - 1)
+                For j = 0 To Math.Min(iCantidadPareto, iMaxFilaSucursal - 1)
                     .Range("A" & iFila.ToString).Value = mtMARGENSUCURSAL.KOPRCT.Trim()
                     .Range("B" & iFila.ToString).Value = mtMARGENSUCURSAL.NOKOPR.Trim()
                     .Range("C" & iFila.ToString).Value = mtMARGENSUCURSAL.CANTIDAD
@@ -389,7 +389,7 @@ Public Class Form1
 
         ' Reselecting the first sheet makes the workbook open on General instead of the last
         ' branch.
-        oSheet = oBooks.Worksheets(1)
+        oSheet = oBook.Worksheets(1)
         oSheet.Select()
 
         ' Excel stays hidden while the sheets are filled and is shown only at the end. The
@@ -417,7 +417,7 @@ Public Class Form1
 
         Dim oApp As Microsoft.Office.Interop.Excel.Application
         Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet
-        Dim oBooks As Microsoft.Office.Interop.Excel.Workbook
+        Dim oBook As Microsoft.Office.Interop.Excel.Workbook
         Dim iFila As Integer
 
         msgres = MsgBox("Desea ver el detalle de productos?", MsgBoxStyle.YesNo)
@@ -490,8 +490,8 @@ Public Class Form1
             ' 100%.
             TotalCompras = .Datos.Compute("SUM(NETO)", "")
 
-            oBooks = oApp.Workbooks.Add
-            oSheet = oBooks.Worksheets(1)
+            oBook = oApp.Workbooks.Add
+            oSheet = oBook.Worksheets(1)
             oSheet.Name = "Compra Proveedores"
 
 
@@ -609,7 +609,7 @@ Public Class Form1
 
                 Dim sNombre As String
                 Dim oNombres As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {oSheet.Name}
-                Dim scom() As DataRow
+                Dim drProductos() As DataRow
                 Dim i As Integer
 
                 Do While mtCOMPRAS.EOF = False
@@ -637,8 +637,8 @@ Public Class Form1
 
                     ' Quotes in the supplier code are doubled for the DataTable filter expression,
                     ' and the rows come sorted by NETO descending.
-                    scom = mtDETALLE.Datos.Select("ENDOFI='" & mtCOMPRAS.ENTIDAD.Trim().Replace("'", "''") & "'", "NETO DESC")
-                    oSheet = oBooks.Worksheets.Add(System.Reflection.Missing.Value, oSheet, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
+                    drProductos = mtDETALLE.Datos.Select("ENDOFI='" & mtCOMPRAS.ENTIDAD.Trim().Replace("'", "''") & "'", "NETO DESC")
+                    oSheet = oBook.Worksheets.Add(System.Reflection.Missing.Value, oSheet, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
                     oSheet.Name = sNombre
                     ' Each supplier sheet starts its data at row 5, under the headers in row 4.
                     iFila = 5
@@ -656,14 +656,14 @@ Public Class Form1
                         .Range("A4:F4").HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlCenter
                         .Range("A4:F4").VerticalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBottom
                         .Range("A4:F4").Font.Bold = True
-                        For i = 0 To scom.Count - 1
+                        For i = 0 To drProductos.Count - 1
 
-                            .Range("A" & iFila.ToString).Value = scom(i)("KOPR")
-                            .Range("B" & iFila.ToString).Value = Trim(scom(i)("NOMBRE").ToString())
-                            .Range("C" & iFila.ToString).Value = scom(i)("CANTIDAD")
-                            .Range("D" & iFila.ToString).Value = scom(i)("NETO")
-                            .Range("E" & iFila.ToString).Value = scom(i)("IVA")
-                            .Range("F" & iFila.ToString).Value = scom(i)("BRUTO")
+                            .Range("A" & iFila.ToString).Value = drProductos(i)("KOPR")
+                            .Range("B" & iFila.ToString).Value = Trim(drProductos(i)("NOMBRE").ToString())
+                            .Range("C" & iFila.ToString).Value = drProductos(i)("CANTIDAD")
+                            .Range("D" & iFila.ToString).Value = drProductos(i)("NETO")
+                            .Range("E" & iFila.ToString).Value = drProductos(i)("IVA")
+                            .Range("F" & iFila.ToString).Value = drProductos(i)("BRUTO")
 
                             iFila += 1
                         Next
