@@ -105,7 +105,6 @@ Public Class Form1
         Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim oBook As Microsoft.Office.Interop.Excel.Workbook
         Dim iFila As Integer = 4
-        Dim iFilaInicio As Integer = 1
 
         oApp = New Microsoft.Office.Interop.Excel.Application
         oSheet = New Microsoft.Office.Interop.Excel.Worksheet
@@ -476,7 +475,6 @@ Public Class Form1
             .MoveFirst()
 
 
-            Dim iFilaInicio As Integer = 1
             ' Data starts at row 5, under the headers in row 4. The D2 and E2 formulas use R[3],
             ' which from row 2 is row 5.
             iFila = 5
