@@ -485,8 +485,8 @@ Public Class Form1
             oApp = New Microsoft.Office.Interop.Excel.Application
             oSheet = New Microsoft.Office.Interop.Excel.Worksheet
             ' TotalCompras sums NETO over the rows that remain, so the PORC. % column adds up to
-            ' 100%.
-            TotalCompras = .Datos.Compute("SUM(NETO)", "")
+            ' 100%. With no rows it is 0.
+            TotalCompras = If(.Datos.Rows.Count = 0, 0, .Datos.Compute("SUM(NETO)", ""))
 
             oBook = oApp.Workbooks.Add
             oSheet = oBook.Worksheets(1)

@@ -22,6 +22,11 @@ Public Class PruebasCompras
         Assert.Equal("4000", x("Compra Proveedores!C2"))
         Assert.Equal({"P1", "ACEITE", "3", "1800", "342", "2142", "P2"}, {"A5", "B5", "C5", "D5", "E5", "F5", "A6"}.Select(Function(c) x("SUR S.A.!" & c)))
         Assert.Equal("P1", x("NORTE LTDA!A5"))
+
+        ' July has no purchases: the summary alone, with a total of 0 and no supplier rows.
+        Dim vacio = Informe("BtnCompras", #7/1/2021#, #7/31/2021#, DialogResult.Yes)
+        Assert.Equal({"Compra Proveedores"}, vacio.Hojas)
+        Assert.Equal({"0", Nothing}, {"C2", "A5"}.Select(Function(c) vacio("Compra Proveedores!" & c)))
     End Sub
 
     <Fact>
