@@ -1,10 +1,13 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' What the report's query classes share: the connection, and Datos loaded by EjecutaQry.
+''' What the report's query classes share: the connection, Datos loaded by EjecutaQry, and the
+''' walk over its rows with MoveFirst, MoveNext and EOF.
 ''' </summary>
 Public Class clsTablaConsulta
     Private lcl_ConnectionString As String
+    Private lcl_Indice As Integer = -1
+    Private lcl_EOF As Boolean
 
     Public Datos As New DataTable
     Public oCon As New SqlConnection
@@ -35,4 +38,30 @@ Public Class clsTablaConsulta
         daTemp.Dispose()
         Return i
     End Function
+
+    Public ReadOnly Property EOF() As Boolean
+        Get
+            EOF = lcl_EOF
+        End Get
+    End Property
+
+    Public Sub MoveNext()
+        If lcl_Indice >= (Datos.Rows.Count - 1) Then
+            lcl_EOF = True
+            Exit Sub
+        End If
+        lcl_EOF = False
+        lcl_Indice += 1
+        CargaDatos(lcl_Indice)
+    End Sub
+
+    Public Sub MoveFirst()
+        lcl_EOF = (Datos.Rows.Count = 0)
+        lcl_Indice = 0
+        CargaDatos(lcl_Indice)
+    End Sub
+
+    ''' <summary>Loads the fields of row vIndice; a class that reads Datos alone has none.</summary>
+    Public Overridable Sub CargaDatos(ByVal vIndice As Integer)
+    End Sub
 End Class

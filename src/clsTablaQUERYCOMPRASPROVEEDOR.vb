@@ -4,9 +4,6 @@
 Public Class clsTablaQUERYCOMPRASPROVEEDOR
     Inherits clsTablaConsulta
 
-    Private lcl_Indice As Integer = -1
-    Private lcl_EOF As Boolean
-
     'Campos de la tabla
     Private lcl_ENTIDAD As String
     Private lcl_NOMBRE As String
@@ -14,13 +11,7 @@ Public Class clsTablaQUERYCOMPRASPROVEEDOR
     Private lcl_IVA As Double
     Private lcl_BRUTO As Double
 
-    Public ReadOnly Property EOF() As Boolean
-        Get
-            EOF = lcl_EOF
-        End Get
-    End Property
-
-    Public Sub CargaDatos(ByVal vIndice As Integer)
+    Public Overrides Sub CargaDatos(ByVal vIndice As Integer)
         LimpiaDatos()
         If vIndice < 0 Or vIndice >= Datos.Rows.Count Then
             Exit Sub
@@ -30,22 +21,6 @@ Public Class clsTablaQUERYCOMPRASPROVEEDOR
         If Datos.Columns.Contains("NETO") Then lcl_NETO = IIf(IsDBNull(Datos.Rows(vIndice).Item("NETO")), 0, Datos.Rows(vIndice).Item("NETO"))
         If Datos.Columns.Contains("IVA") Then lcl_IVA = IIf(IsDBNull(Datos.Rows(vIndice).Item("IVA")), 0, Datos.Rows(vIndice).Item("IVA"))
         If Datos.Columns.Contains("BRUTO") Then lcl_BRUTO = IIf(IsDBNull(Datos.Rows(vIndice).Item("BRUTO")), 0, Datos.Rows(vIndice).Item("BRUTO"))
-    End Sub
-
-    Public Sub MoveNext()
-        If lcl_Indice >= (Datos.Rows.Count - 1) Then
-            lcl_EOF = True
-            Exit Sub
-        End If
-        lcl_EOF = False
-        lcl_Indice += 1
-        CargaDatos(lcl_Indice)
-    End Sub
-
-    Public Sub MoveFirst()
-        lcl_EOF = (Datos.Rows.Count = 0)
-        lcl_Indice = 0
-        CargaDatos(lcl_Indice)
     End Sub
 
     Private Sub LimpiaDatos()
